@@ -1,0 +1,99 @@
+Imports Microsoft.Win32
+Imports System.Net.NetworkInformation
+
+''' <summary>
+''' Filled on construction from the registry and the ARP cache. MacAddresses stays Nothing until
+''' GetMacAddresses is called.
+''' </summary>
+Public Class ARPData
+    Public ActiveComputers As ArrayList
+    Private mintCount As Integer
+    Public MacAddresses As ArrayList
+
+    'class constructor
+    Sub New(ByVal lngListOnlyType As Integer)
+        ActiveComputers = New ArrayList
+        RunARPcache(lngListOnlyType)
+    End Sub
+    Private Sub RunARPcache(ByVal lngListOnlyType As Integer)
+        Dim Key As String
+        Dim Parts() As String
+        Dim HostIP As String, TheIP As System.Net.IPAddress
+        Dim ID As Guid
+        Dim TempHost As Host
+        Dim R As RegistryKey
+        Select Case lngListOnlyType
+            Case 0 'all
+                Key = "SYSTEM\CurrentControlSet\Services\VxD\RTL8029\Parameters"
+            Case 1  'students only
+                Key = "SYSTEM\CurrentControlSet\Services\VxD\AFD2940\Parameters"
+                Parts = Split(GetSetting("EVLEVANBroadcast", "Settings", "NIC", "02004100"), "|")
+            Case 2  'faculty/staff only
+                Key = "SYSTEM\CurrentControlSet\Services\VxD\AFD2940x\Parameters"
+                Parts = Split(GetSetting("EVLEVANBroadcast", "Settings", "NIC", "02004100"), "|")
+        End Select
+        R = Registry.LocalMachine.OpenSubKey(Key)
+        If R Is Nothing Then
+            'string value not found
+        Else
+            Dim ARPCache As String = R.GetValue("ARPCache", "No ARP Cache key")
+            Dim strGUID As String
+            ' This takes the 36 characters after the first "{". That is a GUID in hyphenated form
+            ' without braces: 8-4-4-4-12 gives 32 hex digits plus 4 hyphens.
+            strGUID = ARPCache.Substring((ARPCache.IndexOf("{") + 1), 36)
+            ID = New Guid(strGUID)
+            ' The braces are added back so the string matches the interface subkey name.
+            Key = "SYSTEM\CurrentControlSet\Services\Tcpip\Parameters\Interfaces\{" & ID.ToString & "}"
+            R = Registry.LocalMachine.OpenSubKey(Key)
+            HostIP = R.GetValue("IPAddress", "No registered IP information")
+            TheIP = System.Net.IPAddress.Parse(HostIP)
+            InitializePartialNetwork(TheIP)
+            ' A new list is created so results from an earlier run are not kept.
+            HostResults = New ArrayList
+            GetARPCache(ActiveComputers, mintCount)
+        End If
+    End Sub
+    ''' <summary>
+    ''' This adds one MAC string per HostResults entry, in the same order. If HostResults is Nothing
+    ''' or empty, MacAddresses is left empty.
+    ''' </summary>
+    Public Sub GetMacAddresses()
+        MacAddresses = New ArrayList
+        Dim I As New Integer
+        If RallaNix.General.HostResults Is Nothing Then
+        Else
+            If RallaNix.General.HostResults.Count = 0 Then
+                'no active computers have been defined
+            Else
+                For I = 0 To RallaNix.General.HostResults.Count - 1
+                    Dim ip As System.Net.IPAddress = System.Net.IPAddress.Parse(CType(RallaNix.General.HostResults(I), Host).IP)
+                    ' Only the first four address bytes are read, so this suits IPv4. They are
+                    ' kept in the same byte order as the address.
+                    Dim ii As Int32 = System.BitConverter.ToInt32(ip.GetAddressBytes, 0)
+                    Dim osInfo As System.Int32 = 0
+                    Dim mi As New NetworkInfo
+                    Dim st As New System.Text.StringBuilder
+                    'Gets the length of the buffer by passing a 0 as ii
+                    mi.GetMacAddress(ii, osInfo, IntPtr.Zero, MacAddresses.Count)
+                    'Creates the buffer
+                    Dim buff As IntPtr = System.Runtime.InteropServices.Marshal.AllocCoTaskMem(osInfo)
+                    'Gets the mac address
+                    mi.GetMacAddress(ii, osInfo, buff, MacAddresses.Count)
+                    'allocates an array of the proper length
+                    Dim abytInfo(osInfo) As Byte
+                    'Marshals the buffer to the array
+                    System.Runtime.InteropServices.Marshal.Copy(buff, abytInfo, 0, osInfo)
+                    'appends the values to the stringbuilder and returns a string value
+                    For X As Integer = 0 To osInfo - 1
+                        ' Width 2 pads with a space, not a zero, so 0x0A becomes " a".
+                        st.AppendFormat("{0,2:x}-", abytInfo(X))
+                    Next
+                    ' This drops the trailing hyphen, so " 0-1a-" becomes " 0-1a".
+                    If st.Length > 0 Then st.Remove((st.Length - 1), 1)
+                    MacAddresses.Add(st.ToString)
+                Next I
+            End If
+        End If
+    End Sub
+
+End Class

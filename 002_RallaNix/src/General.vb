@@ -1,0 +1,677 @@
+Imports System.IO
+Imports Microsoft
+Imports Microsoft.Win32
+Imports System.Security.Cryptography
+Imports System.Text
+Imports System.Runtime.InteropServices
+Imports System.Globalization
+Imports System.Text.RegularExpressions
+Partial Public Module General
+
+    Friend Function SaveTextToFile(ByVal strData As String, ByVal FullPath As String, Optional ByVal ErrInfo As String = "") As Boolean
+        Dim bAns As Boolean = False
+        Try
+            Dim objReader As System.IO.StreamWriter
+            ' Overwrites any existing file. Any failure returns False.
+            objReader = New System.IO.StreamWriter(FullPath)
+            objReader.Write(strData)
+            objReader.Close()
+            bAns = True
+        Catch Ex As Exception
+            ErrInfo = Ex.Message
+        End Try
+        Return bAns
+    End Function
+
+    ''' <summary>
+    ''' Zero parts are left out and a part equal to 1 is singular, for example "1 Day, 3 Hours".
+    ''' Milliseconds never appear.
+    ''' </summary>
+    Friend Function TimeSpanToString(ByVal Input As TimeSpan) As String
+        Dim Days As Integer = Input.Days
+        Dim Hours As Integer = Input.Hours
+        Dim Milliseconds As Integer
+        Dim Minutes As Integer = Input.Minutes
+        Dim Seconds As Integer = Input.Seconds
+        Milliseconds = Input.Milliseconds
+        Dim strAns As String = ""
+
+        If Days = 1 Then
+            strAns = strAns & CStr(Days) & " Day, "
+        ElseIf Days > 1 Then
+            strAns = strAns & CStr(Days) & " Days, "
+        End If
+        If Hours = 1 Then
+            strAns = strAns & CStr(Hours) & " Hour, "
+        ElseIf Hours > 1 Then
+            strAns = strAns & CStr(Hours) & " Hours, "
+        End If
+        If Minutes = 1 Then
+            strAns = strAns & CStr(Minutes) & " Minute, "
+        ElseIf Minutes > 1 Then
+            strAns = strAns & CStr(Minutes) & " Minutes, "
+        End If
+        If Seconds = 1 Then
+            strAns = strAns & CStr(Seconds) & " Second, "
+        ElseIf Seconds > 1 Then
+            strAns = strAns & CStr(Seconds) & " Seconds, "
+        End If
+        If strAns.Trim.Length > 0 Then
+            ' Drops the trailing ", ". "2 Hours, 5 Seconds, " becomes "2 Hours, 5 Seconds".
+            strAns = Mid(strAns, 1, Len(strAns) - 2)
+        Else
+            ' Spans under one second, and negative spans whose parts are all below 1, come out as
+            ' "0 Seconds".
+            strAns = "0 Seconds"
+        End If
+        Return strAns
+    End Function
+
+    Friend Function ParseDuration(ByVal Input As String) As TimeSpan
+        Dim Deltas As TimeSpan
+        Dim Unit As TimeSpan
+        Dim tmp As String
+        ' Upper-case first because the pattern in GetNumberBefore is case-sensitive and every unit
+        ' needle here is upper-case. IsInStr ignores case anyway.
+        tmp = UCase(Input)
+        Deltas = New TimeSpan
+        If IsInStr(tmp, "HR") Then
+            Deltas = Deltas.Add(TimeSpan.FromHours(GetNumberBefore(tmp, "HR")))
+        ElseIf IsInStr(tmp, "HOURS") Then
+            Deltas = Deltas.Add(TimeSpan.FromHours(GetNumberBefore(tmp, "HOURS")))
+        ElseIf IsInStr(tmp, "HOUR") Then
+            Deltas = Deltas.Add(TimeSpan.FromHours(GetNumberBefore(tmp, "HOUR")))
+        ElseIf IsInStr(tmp, "H") Then
+            Deltas = Deltas.Add(TimeSpan.FromHours(GetNumberBefore(tmp, "H")))
+        End If
+        If IsInStr(tmp, "MIN") Then
+            Deltas = Deltas.Add(TimeSpan.FromMinutes(GetNumberBefore(tmp, "MIN")))
+        ElseIf IsInStr(tmp, "MINUTES") Then
+            Deltas = Deltas.Add(TimeSpan.FromMinutes(GetNumberBefore(tmp, "MINUTES")))
+        ElseIf IsInStr(tmp, "M") Then
+            Deltas = Deltas.Add(TimeSpan.FromMinutes(GetNumberBefore(tmp, "M")))
+        ElseIf IsInStr(tmp, "MINS") Then
+            Deltas = Deltas.Add(TimeSpan.FromMinutes(GetNumberBefore(tmp, "MINS")))
+        End If
+        If IsInStr(tmp, " S") Then
+            Deltas = Deltas.Add(TimeSpan.FromSeconds(GetNumberBefore(tmp, "S")))
+        ElseIf IsInStr(tmp, "SEC") Then
+            Deltas = Deltas.Add(TimeSpan.FromSeconds(GetNumberBefore(tmp, "SEC")))
+        ElseIf IsInStr(tmp, "SECOND") Then
+            Deltas = Deltas.Add(TimeSpan.FromSeconds(GetNumberBefore(tmp, "SECOND")))
+        ElseIf IsInStr(tmp, "SECONDS") Then
+            Deltas = Deltas.Add(TimeSpan.FromSeconds(GetNumberBefore(tmp, "SECONDS")))
+        End If
+        If IsInStr(tmp, "D") Then
+            Deltas = Deltas.Add(TimeSpan.FromDays(GetNumberBefore(tmp, "D")))
+        ElseIf IsInStr(tmp, "DAY") Then
+            Deltas = Deltas.Add(TimeSpan.FromDays(GetNumberBefore(tmp, "DAY")))
+        ElseIf IsInStr(tmp, "DAYS") Then
+            Deltas = Deltas.Add(TimeSpan.FromDays(GetNumberBefore(tmp, "DAYS")))
+        End If
+        If IsInStr(tmp, "W") Then
+            Deltas = Deltas.Add(TimeSpan.FromDays(GetNumberBefore(tmp, "W") * 7))
+        ElseIf IsInStr(tmp, "WK") Then
+            Deltas = Deltas.Add(TimeSpan.FromDays(GetNumberBefore(tmp, "WK") * 7))
+        ElseIf IsInStr(tmp, "WEEK") Then
+            Deltas = Deltas.Add(TimeSpan.FromDays(GetNumberBefore(tmp, "WEEK") * 7))
+        ElseIf IsInStr(tmp, "WEEKS") Then
+            Deltas = Deltas.Add(TimeSpan.FromDays(GetNumberBefore(tmp, "WEEKS") * 7))
+        End If
+        If IsInStr(tmp, "MONTH") Then
+            ' A month is a fixed 30 days, so "2 MONTH" adds 60 days.
+            Deltas = Deltas.Add(TimeSpan.FromDays(GetNumberBefore(tmp, "MONTH") * 30))
+        ElseIf IsInStr(tmp, "MONTHS") Then
+            Deltas = Deltas.Add(TimeSpan.FromDays(GetNumberBefore(tmp, "MONTHS") * 30))
+        End If
+        Dim Foo As DateTime = Now
+        ' One year is the span from a year ago to now, so it is 365 or 366 days depending on leap
+        ' days. "1.5 YEAR" multiplies that tick count by 1.5.
+        Unit = TimeSpan.FromTicks(Foo.Ticks - Now.AddYears(-1).Ticks)
+        If IsInStr(tmp, "YEAR") Then
+            Deltas = Deltas.Add(TimeSpan.FromTicks(GetNumberBefore(tmp, "YEAR") * Unit.Ticks))
+        ElseIf IsInStr(tmp, "YEARS") Then
+            Deltas = Deltas.Add(TimeSpan.FromTicks(GetNumberBefore(tmp, "YEARS") * Unit.Ticks))
+        End If
+        Return Deltas
+    End Function
+
+    Friend Function NoSpaces(ByVal Input As String) As String
+        Dim i As Integer
+        Dim strAns As String = ""
+        For i = 1 To Len(Input)
+            ' Trimming a single character empties it when it is a space, so spaces drop out.
+            strAns = strAns & Trim(Mid(Input, i, 1))
+        Next
+        Return strAns
+    End Function
+
+    Friend Function GetNumberBefore(ByVal Input As String, ByVal Needle As String) As Double
+        If IsInStr(Input, Needle) Then
+            Dim dblAns As Double
+            ' The number must be digits, dots or commas followed by exactly one space and then the
+            ' needle. "2 HR" matches but "2HR" does not. The needle goes into the pattern
+            ' unescaped, so it must not contain regex metacharacters.
+            Dim MyRegex As New System.Text.RegularExpressions.Regex("([0-9.,]+\x20){1}" & Needle)
+            ' Group 0 is the whole match, so GVal receives the number together with the needle,
+            ' for example "2 HR".
+            dblAns = GVal(MyRegex.Match(Input).Groups(0).ToString.Trim())
+            Return dblAns
+        Else
+            Return 0
+        End If
+    End Function
+
+    Friend Function FindPreviousLetter(ByVal Input As String, ByVal StartWhere As String) As Integer
+        ' Scans leftward from just before StartWhere, skipping digits and whitespace. It returns
+        ' the 1-based index of the first other character, or 1 if none is found.
+        For index As Integer = StartWhere - 1 To 1 Step -1
+            If Char.IsDigit(Mid(Input, index, 1), 0) Or Char.IsWhiteSpace(Mid(Input, index, 1), 0) Then
+
+            Else
+                Return index
+            End If
+        Next
+        Return 1
+    End Function
+
+    Public Function IsInStr(ByVal Haystack As String, ByVal Needle As String) As Boolean
+        Return IsInStr(Haystack, Needle, 1)
+    End Function
+
+    Public Function IsInStr(ByVal Haystack As String, ByVal Needle As String, ByVal NumberOfInstances As Integer) As Boolean
+        If NumberOfInstances <= 1 Then
+            ' This branch is case-insensitive. A nonzero InStr position converts to True.
+            Return InStr(GStr(Haystack), Needle, CompareMethod.Text)
+        ElseIf NumberOfInstances > 1 Then
+            Dim numSearches As Integer = 0
+            ' Counting by Replace is case-sensitive and counts non-overlapping hits. For example,
+            ' "aaa" with needle "aa" counts 1.
+            Dim cleaned As String = Haystack.Replace(Needle, "")
+            ' Removed length divided by needle length gives the count. For "a-b-c" and "-": (5 -
+            ' 3) / 1 = 2.
+            numSearches = CInt((Haystack.Length - cleaned.Length) / Needle.Length)
+            If numSearches >= NumberOfInstances Then
+                Return True
+            Else
+                Return False
+            End If
+        End If
+    End Function
+
+    ''' <summary>
+    ''' True if any needle occurs, ignoring case. An empty array gives False.
+    ''' </summary>
+    Public Function IsInStr(ByVal Haystack As String, ByVal Needle As String()) As Boolean
+        Dim bAns As Boolean = False
+        For i As Integer = 0 To Needle.Length - 1
+            bAns = InStr(GStr(Haystack), Needle(i), CompareMethod.Text)
+            If bAns = True Then Exit For
+        Next
+        Return bAns
+    End Function
+
+    ''' <summary>
+    ''' Every space-separated word of Needle must occur somewhere in Haystack, in any order and
+    ''' ignoring case. "main st" matches "St Main". Repeated spaces yield empty words, and InStr
+    ''' finds an empty word at position 1, so they always pass.
+    ''' </summary>
+    Friend Function IsInStrLoose(ByVal Haystack As String, ByVal Needle As String) As Boolean
+        Dim colNeedle() As String = Needle.Split(" "c)
+        Dim bAns As Boolean = True
+        For i As Integer = 0 To colNeedle.Length - 1
+            If InStr(GStr(Haystack), colNeedle(i), CompareMethod.Text) Then
+                Continue For
+            Else
+                bAns = False
+                Exit For
+            End If
+        Next
+        Return bAns
+    End Function
+
+    Friend Function FixPhone(ByVal Phone As Object) As String
+        'Takes any input returns on (XXX) XXX-XXXX format.
+        'Keeps only the digits, so a phone # with an extension will become totally bogus.
+        'That makes this totally NOT useful outside of USA/CAN.
+        Dim Ans As String = ""
+        Dim i As Integer
+        ' DBNull is treated as empty and returns "".
+        If TypeOf Phone Is DBNull Then Phone = ""
+        For i = 1 To Len(Phone)
+            If Asc(Mid(Phone, i, 1)) >= Asc("0") And Asc(Mid(Phone, i, 1)) <= Asc("9") Then
+                Ans = Ans & Mid(Phone, i, 1)
+            End If
+        Next
+        ' Digits only, so "555.123.4567" gives "(555) 123-4567". Lengths other than 7, 10 or 11
+        ' come back as the bare digits.
+        If Len(Ans) = 10 Then
+            Ans = "(" & Mid(Ans, 1, 3) & ") " & Mid(Ans, 4, 3) & "-" & Mid(Ans, 7, 4)
+        ElseIf Len(Ans) = 7 Then
+            Ans = Mid(Ans, 1, 3) & "-" & Mid(Ans, 4, 3)
+        ElseIf Len(Ans) = 11 Then
+            ' Eleven digits drop the leading digit. "15551234567" gives "(555) 123-4567".
+            Ans = "(" & Mid(Ans, 2, 3) & ") " & Mid(Ans, 5, 3) & "-" & Mid(Ans, 8, 4)
+        End If
+        Return Ans
+    End Function
+
+    Friend Function ICase(ByVal Input As String) As String
+        On Error Resume Next
+        If Len(Input) = 0 Then Return ""
+        Dim d As New CultureInfo("en-us")
+        ' Lower-case first because ToTitleCase leaves all-upper-case words as they are. The fixed
+        ' en-US culture keeps results independent of the user's locale.
+        Return d.TextInfo.ToTitleCase(LCase(Input))
+    End Function
+
+    Friend Function ProperSpecial(ByVal Input As String) As String
+        Dim strAns As String = ICase(Input)
+        ' These replacements need a trailing space, so they only change words inside the string.
+        ' "2Nd Ave" becomes "2nd Ave".
+        strAns = Replace(strAns, "Th ", "th ")
+        strAns = Replace(strAns, "Nd ", "nd ")
+        strAns = Replace(strAns, "1St ", "1st ")
+        strAns = Replace(strAns, "3Rd ", "3rd ")
+        strAns = Replace(strAns, "Ne ", "NE ")
+        strAns = Replace(strAns, "Nw ", "NW ")
+        strAns = Replace(strAns, "Sw ", "SW ")
+        strAns = Replace(strAns, "Se ", "SE ")
+        strAns = Replace(strAns, "Po ", "PO ")
+        Try
+            ' Directions at the very end have no trailing space and are handled here. Strings
+            ' shorter than three characters make Mid start below 1 and throw, and that is caught.
+            Select Case Mid(strAns, Len(strAns) - 2, 3)
+                Case Is = " Ne"
+                    strAns = Mid(strAns, 1, Len(strAns) - 3) & " NE"
+                Case Is = " Nw"
+                    strAns = Mid(strAns, 1, Len(strAns) - 3) & " NW"
+                Case Is = " Se"
+                    strAns = Mid(strAns, 1, Len(strAns) - 3) & " SE"
+                Case Is = " Sw"
+                    strAns = Mid(strAns, 1, Len(strAns) - 3) & " SW"
+            End Select
+        Catch ex As Exception
+        End Try
+        strAns = FixAptNumbers(strAns)
+        Dim Rx As New Regex("mc[b,c,d,e,f,g,h,j,k,l,m,n,p,q,r,s,t,v,w,x,y,z]{1}", RegexOptions.IgnoreCase)
+        Try
+            ' Walk the matches from last to first so each rewrite leaves the earlier match indexes
+            ' valid. For "mcdonald", Index 0 gives "" & "Mc" & "D" & Mid(…, 4) = "McDonald".
+            For i As Integer = Rx.Matches(strAns).Count - 1 To 0 Step -1
+                Try
+                    Dim match As Match = Rx.Matches(strAns)(i)
+                    ' Index is 0-based, so Mid(…, 1, Index) is the text before the match, and
+                    ' Index + 4 is the 1-based position just after the three matched characters.
+                    strAns = Mid(strAns, 1, match.Index) & "Mc" & match.Value.Substring(2, 1).ToUpper & Mid(strAns, match.Index + 4, Len(strAns))
+                Catch ex As Exception
+                End Try
+            Next
+        Catch ex As Exception
+        End Try
+        Return strAns
+    End Function
+
+    ''' <summary>
+    ''' Title-casing turns "BB2" into "Bb2". This restores a doubled capital that is followed by a
+    ''' digit.
+    ''' </summary>
+    Private Function FixAptNumbers(ByVal Input As String) As String
+        Try
+            For Blah As Integer = 65 To 91
+                For buh As Integer = 0 To 9
+                    Dim LL As String = Chr(Blah) & LCase(Chr(Blah)) & CStr(buh)
+                    Dim UU As String = Chr(Blah) & Chr(Blah) & CStr(buh)
+                    Input = Replace(Input, LL, UU)
+                Next
+            Next
+            Return Input
+        Catch ex As Exception
+            Return Input
+        End Try
+
+    End Function
+
+    Friend Function Proper(ByVal Input As String) As String
+        Return ICase(Input)
+    End Function
+
+    Friend Function JustTheFilename(ByVal FullPath As String) As String
+        If Trim(OnlyBackSlashes(FullPath)) <> "" Then
+            FullPath = OnlyBackSlashes(FullPath)
+            ' For "C:\a\b.txt" (length 10), the reversed text has "\" at position 6. Start is 10 -
+            ' 6 + 2 = 6, giving "b.txt".
+            Return Mid(FullPath, Len(FullPath) - InStr(strrev(FullPath), "\", CompareMethod.Text) + 2, Len(FullPath))
+        Else
+            Return ""
+        End If
+    End Function
+
+    Friend Function JustTheFolder(ByVal FullPath As String) As String
+        If Trim(FullPath) <> "" Then
+            ' Forward slashes are not converted here. The result drops the last backslash, so
+            ' "C:\a\b.txt" gives "C:\a". Without any backslash the whole path comes back.
+            Return Mid(FullPath, 1, Len(FullPath) - (InStr(strrev(FullPath), "\", CompareMethod.Text)))
+        Else
+            Return ""
+        End If
+    End Function
+
+    Friend Function JustTheExtension(ByVal FullPath As String) As String
+        Try
+            If Trim(GStr(FullPath)) <> "" Then
+                Dim found As Integer
+                Dim flipped As String = strrev(FullPath)
+                found = InStr(flipped, ".")
+                ' For "b.txt" the reversed text is "txt.b", so found = 4. Start is 5 - (4 - 2) = 3
+                ' and length is 3, giving "txt".
+                Return Mid(FullPath, Len(FullPath) - (found - 2), found - 1)
+            Else
+                Return ""
+            End If
+        Catch ex As Exception
+            ' A path with no dot makes found 0. Mid then gets a length of -1 and throws, which
+            ' lands here and returns "".
+            Return ""
+        End Try
+    End Function
+
+    Friend Sub SaveStreamToFile(ByVal Path As String, ByVal Stream As System.IO.Stream)
+        Const bufferSize As Integer = 4096
+        Dim buffer() As Byte = New Byte(bufferSize - 1) {}
+        Dim bytesRead As Integer = 0
+
+        If Not IO.Directory.Exists(IO.Path.GetDirectoryName(Path)) Then IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(Path))
+        ' FileMode.Create truncates an existing file.
+        Dim f As New FileStream(Path, FileMode.Create)
+
+        bytesRead = Stream.Read(buffer, 0, bufferSize)
+        While (bytesRead > 0)
+            f.Write(buffer, 0, bytesRead)
+            Try
+                ' A read shorter than the buffer ends the copy. The source must fill every
+                ' 4096-byte read until its end.
+                If bytesRead < bufferSize Then Exit While
+                bytesRead = Stream.Read(buffer, 0, bufferSize)
+            Catch ex As Exception
+
+            End Try
+
+        End While
+
+        f.Close()
+        ' The caller's stream is closed here too, so it cannot be reused after this call.
+        Stream.Close()
+    End Sub
+
+    Private Function OnlyBackSlashes(ByVal Input As String) As String
+        Input = Input.Replace("/", "\")
+        Return Input
+    End Function
+
+    Friend Function strrev(ByVal Input As String) As String
+        Dim Index As Integer
+        Dim Ans As String = ""
+        For Index = 0 To Input.Length - 1
+            Ans = Ans & Mid(Input, Input.Length - Index, 1)
+        Next
+        Return Ans
+    End Function
+
+    Friend Function strstr(ByVal Item As String, ByVal Times As Integer) As String
+        Dim Index As Integer
+        Dim Ans As String = ""
+        ' Times of zero or less gives "".
+        For Index = 1 To Times
+            Ans = Ans & Item
+        Next
+        Return Ans
+    End Function
+
+    Friend Function MD5(ByVal Seed As String) As String
+        ' ASCII encoding turns non-ASCII characters into "?", so such inputs can share a hash.
+        Dim SeedBytes() As Byte = Encoding.ASCII.GetBytes(Seed)
+        Dim HashFunc As New MD5CryptoServiceProvider
+        Dim MD5Hash() As Byte = HashFunc.ComputeHash(SeedBytes)
+
+        ' Convert it to string
+        Dim RegStyleHash As New System.Text.StringBuilder(MD5Hash.Length)
+        For i As Integer = 0 To MD5Hash.Length - 1
+            ' "x2" yields 32 lower-case hex characters for the 16-byte hash.
+            RegStyleHash.Append(MD5Hash(i).ToString("x2"))
+        Next
+        Return RegStyleHash.ToString
+    End Function
+
+    Friend Function ReadRegStr(ByVal Hive As RegistryHive, ByVal Key As String, ByVal ValueName As String) As String
+        Dim Root As RegistryKey = Nothing
+        Dim Object1 As RegistryKey = Nothing
+        Dim ErrInfo As String
+        Dim strRes As String = ""
+        ErrInfo = ""
+
+        Select Case Hive
+            Case RegistryHive.ClassesRoot
+                Root = Registry.ClassesRoot
+            Case RegistryHive.CurrentConfig
+                Root = Registry.CurrentConfig
+            Case RegistryHive.CurrentUser
+                Root = Registry.CurrentUser
+            Case RegistryHive.DynData
+                Root = Registry.PerformanceData
+            Case RegistryHive.LocalMachine
+                Root = Registry.LocalMachine
+            Case RegistryHive.PerformanceData
+                Root = Registry.PerformanceData
+            Case RegistryHive.Users
+                Root = Registry.Users
+        End Select
+        Try
+            ' An unmatched hive leaves Root as Nothing. The resulting exception is caught and ""
+            ' is returned, as it is for a missing key or value.
+            Object1 = Root.OpenSubKey(Key, False)
+            If Object1 IsNot Nothing Then
+                strRes = CType(Object1.GetValue(ValueName), String)
+            End If
+            If strRes Is Nothing Then
+                strRes = ""
+            End If
+        Catch Ex As Exception
+            ErrInfo = Ex.Message
+        End Try
+        Return strRes
+    End Function
+
+    Friend Function ReadRegDWORD(ByVal Hive As RegistryHive, ByVal Key As String, ByVal ValueName As String) As Integer
+        Dim Root As RegistryKey = Nothing
+        Dim Object1 As RegistryKey = Nothing
+        Dim ErrInfo As String
+        Dim intRes As Integer = 0
+        ErrInfo = ""
+
+        Select Case Hive
+            Case RegistryHive.ClassesRoot
+                Root = Registry.ClassesRoot
+            Case RegistryHive.CurrentConfig
+                Root = Registry.CurrentConfig
+            Case RegistryHive.CurrentUser
+                Root = Registry.CurrentUser
+            Case RegistryHive.DynData
+                Root = Registry.PerformanceData
+            Case RegistryHive.LocalMachine
+                Root = Registry.LocalMachine
+            Case RegistryHive.PerformanceData
+                Root = Registry.PerformanceData
+            Case RegistryHive.Users
+                Root = Registry.Users
+        End Select
+        Try
+            Object1 = Root.OpenSubKey(Key)
+            If Object1 IsNot Nothing Then
+                ' A missing key, a missing value or a failure all give 0.
+                intRes = CInt(Object1.GetValue(ValueName))
+            End If
+            If intRes = Nothing Then
+                intRes = 0
+            End If
+        Catch Ex As Exception
+            ErrInfo = Ex.Message
+        End Try
+        Return intRes
+    End Function
+
+    Friend Function ReadRegBinary(ByVal Hive As RegistryHive, ByVal Key As String, ByVal ValueName As String) As Byte()
+        Dim Root As RegistryKey = Nothing
+        Dim Object1 As RegistryKey = Nothing
+        Dim ErrInfo As String
+        Dim blah As Object
+        Dim bRes() As Byte = Nothing
+        ErrInfo = ""
+
+        Select Case Hive
+            Case RegistryHive.ClassesRoot
+                Root = Registry.ClassesRoot
+            Case RegistryHive.CurrentConfig
+                Root = Registry.CurrentConfig
+            Case RegistryHive.CurrentUser
+                Root = Registry.CurrentUser
+            Case RegistryHive.DynData
+                Root = Registry.PerformanceData
+            Case RegistryHive.LocalMachine
+                Root = Registry.LocalMachine
+            Case RegistryHive.PerformanceData
+                Root = Registry.PerformanceData
+            Case RegistryHive.Users
+                Root = Registry.Users
+        End Select
+        Try
+            Object1 = Root.OpenSubKey(Key)
+
+            If Object1 IsNot Nothing Then
+                blah = Object1.GetValue(ValueName)
+                bRes = CType(blah, Byte())
+            End If
+            If bRes Is Nothing Then
+                bRes = {}
+            End If
+        Catch Ex As Exception
+            ErrInfo = Ex.Message
+        End Try
+        Return bRes
+    End Function
+
+    Friend Sub WriteRegBinary(ByVal Hive As RegistryHive, ByVal Key As String, ByVal ValueName As String, ByVal Value() As Byte)
+        Dim Root As RegistryKey = Nothing
+        Dim Object1 As RegistryKey = Nothing
+        Dim ErrInfo As String
+        Dim bRes() As Byte = Nothing
+        ErrInfo = ""
+
+        Select Case Hive
+            Case RegistryHive.ClassesRoot
+                Root = Registry.ClassesRoot
+            Case RegistryHive.CurrentConfig
+                Root = Registry.CurrentConfig
+            Case RegistryHive.CurrentUser
+                Root = Registry.CurrentUser
+            Case RegistryHive.DynData
+                Root = Registry.PerformanceData
+            Case RegistryHive.LocalMachine
+                Root = Registry.LocalMachine
+            Case RegistryHive.PerformanceData
+                Root = Registry.PerformanceData
+            Case RegistryHive.Users
+                Root = Registry.Users
+        End Select
+
+        Try
+            ' Each path segment is created and then opened writable in turn, so missing
+            ' intermediate keys are made along the way.
+            Dim colTmp() As String = Split(Key, "\", -1, CompareMethod.Text)
+            For buh As Integer = 0 To colTmp.Length - 1
+                If Object1 Is Nothing Then
+                    Root.CreateSubKey(colTmp(buh))
+                    Object1 = Root.OpenSubKey(colTmp(buh), True)
+                Else
+                    Object1.CreateSubKey(colTmp(buh))
+                    Object1 = Object1.OpenSubKey(colTmp(buh), True)
+                End If
+            Next
+            ' A byte array is stored as a binary registry value. Any failure, such as no write
+            ' access to the hive, leaves the value unwritten and returns normally.
+            Object1.SetValue(ValueName, Value)
+        Catch Ex As Exception
+            ErrInfo = Ex.Message
+        End Try
+    End Sub
+
+    Friend Sub CreateManifest(ByVal EXEName As String, ByVal Path As String, ByVal Description As String)
+        Dim strAns As String = ""
+        strAns = strAns & "<?xml version=""1.0"" encoding=""UTF-8"" standalone=""yes""?>"
+        strAns = strAns & "<assembly xmlns=""urn:schemas-microsoft-com:asm.v1"" manifestVersion=""1.0"">"
+        strAns = strAns & "<assemblyIdentity"
+        strAns = strAns & "   version=""1.0.0.0"""
+        strAns = strAns & "   processorArchitecture=""X86"""
+        strAns = strAns & "   name=""" & Description.Replace("""", """""") & """"
+        strAns = strAns & "   type=""win32"""
+        strAns = strAns & "/>"
+        strAns = strAns & "<description>" & Description.Replace("""", """""") & "</description>"
+        strAns = strAns & "<dependency>"
+        strAns = strAns & "   <dependentAssembly>"
+        strAns = strAns & "     <assemblyIdentity"
+        strAns = strAns & "       type=""win32"""
+        ' Depending on Common Controls 6.0 is what gives the controls visual styles when this
+        ' manifest sits beside the executable.
+        strAns = strAns & "       name=""Microsoft.Windows.Common-Controls"""
+        strAns = strAns & "       version=""6.0.0.0"""
+        strAns = strAns & "       processorArchitecture=""X86"""
+        strAns = strAns & "       publicKeyToken=""6595b64144ccf1df"""
+        strAns = strAns & "       language=""*"""
+        strAns = strAns & "     />"
+        strAns = strAns & "   </dependentAssembly>"
+        strAns = strAns & "</dependency>"
+        strAns = strAns & "</assembly>"
+        If Mid(Path, Len(Path), 1) <> "\" Then Path = Path & "\"
+        ' An existing manifest is never overwritten.
+        If File.Exists(Path & EXEName & ".manifest") = False Then
+            Dim SW As StreamWriter = File.CreateText(Path & EXEName & ".manifest")
+            SW.Write(strAns)
+            SW.Close()
+        End If
+    End Sub
+
+    Private Const MOUSEEVENTF_RIGHTUP As Long = &H10
+
+    Friend Function IsOnline() As Boolean
+        Dim b As Boolean
+        Dim x As Long
+        Dim z As Integer
+        Dim Flags As Long
+
+        z = CInt(x)
+        b = InternetGetConnectedState(z, 0)
+        Flags = z
+
+        ' A connected result alone is not enough. One of the tested bits in the returned flags
+        ' must also be set.
+        If b = True Then
+            If (Flags And 2) <> 0 Then
+                Return True
+            ElseIf (Flags And 1) <> 0 Then
+                Return True
+            ElseIf (Flags And 4) <> 0 Then
+                Return True
+            ElseIf (Flags And MOUSEEVENTF_RIGHTUP) <> 0 Then
+                Return True
+            End If
+        Else
+            Return False
+        End If
+        Return False
+    End Function
+
+    Friend Function IsConnected() As Boolean
+        Return IsOnline()
+    End Function
+
+End Module

@@ -1,0 +1,20 @@
+Public Class MachName
+    ' CONVERTED FROM LoadComputerName SUB from V7
+    '
+    ' "GetComputerName is a Kernel32 Win32 API function
+    ' This funciton allows you to find the computer name.
+    '
+    ' READ MORE ABOUT GetComputerName in MSDN library
+    Public Function ReadName() As String
+        Dim strBuffer As String = Space(2000)
+        Dim lngICmpNameLen As Integer = Len(strBuffer)
+        ' The length passed is 15, the NetBIOS name limit. The value left after the call decides
+        ' how much of the buffer is returned.
+        lngICmpNameLen = 15
+        Dim lngICmpResult As Integer = GetComputerName(strBuffer, lngICmpNameLen)
+        Return strBuffer.Substring(0, lngICmpNameLen)
+    End Function
+    Public Sub New()
+        ReadName()
+    End Sub
+End Class
