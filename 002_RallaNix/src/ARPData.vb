@@ -47,9 +47,9 @@ Public Class ARPData
             R = Registry.LocalMachine.OpenSubKey(Key)
             HostIP = R.GetValue("IPAddress", "No registered IP information")
             TheIP = System.Net.IPAddress.Parse(HostIP)
-            InitializePartialNetwork(TheIP)
             ' A new list is created so results from an earlier run are not kept.
             HostResults = New ArrayList
+            InitializePartialNetwork(TheIP)
             GetARPCache(ActiveComputers, mintCount)
         End If
     End Sub

@@ -674,4 +674,248 @@ Partial Public Module General
         Return IsOnline()
     End Function
 
+    Public Function GStr(ByVal Input As Object) As String
+        If Input Is Nothing OrElse TypeOf Input Is DBNull Then Return ""
+        Return CStr(Input)
+    End Function
+
+    ''' <summary>
+    ''' Reads the leading number as Val does, so "2 HR" gives 2. Blank, Nothing and DBNull give 0.
+    ''' </summary>
+    Public Function GVal(ByVal Input As Object) As Double
+        Return Val(GStr(Input))
+    End Function
+
+    ''' <summary>
+    ''' "True", "Yes", "Y", "On" and any nonzero number give True, ignoring case; anything else
+    ''' gives False.
+    ''' </summary>
+    Public Function GBool(ByVal Input As Object) As Boolean
+        Dim strInput As String = GStr(Input).Trim.ToUpper
+        If IsNumeric(strInput) Then Return GVal(strInput) <> 0
+        Return strInput = "TRUE" OrElse strInput = "YES" OrElse strInput = "Y" OrElse strInput = "ON"
+    End Function
+
+    Private objRandom As New Random
+
+    ''' <summary>
+    ''' A random whole number from Min to Max, both included.
+    ''' </summary>
+    Friend Function GRand(ByVal Min As Integer, ByVal Max As Integer) As Integer
+        SyncLock objRandom
+            Return objRandom.Next(Min, Max + 1)
+        End SyncLock
+    End Function
+
+    ''' <summary>
+    ''' Puts the platform's separator in place of backslashes and slashes and drops doubled
+    ''' separators, keeping the two that lead a UNC path.
+    ''' </summary>
+    Friend Function SafePath(ByVal Path As String) As String
+        Dim sep As String = IO.Path.DirectorySeparatorChar
+        Dim strAns As String = GStr(Path).Replace("\", sep).Replace("/", sep)
+        Dim strLead As String = If(strAns.StartsWith(sep & sep), sep, "")
+        Do While strAns.Contains(sep & sep)
+            strAns = strAns.Replace(sep & sep, sep)
+        Loop
+        Return strLead & strAns
+    End Function
+
+    ''' <summary>
+    ''' Writes to the event log under Source; where there is no event log it goes to the debug
+    ''' output.
+    ''' </summary>
+    Friend Sub CreateEventLog(ByVal Source As String, ByVal Message As String, ByVal EntryType As EventLogEntryType)
+        Try
+            If Not EventLog.SourceExists(Source) Then EventLog.CreateEventSource(Source, "Application")
+            EventLog.WriteEntry(Source, Message, EntryType)
+        Catch ex As Exception
+            Debug.WriteLine(Source & ": " & Message)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Writes a string value. With CreateKey the missing keys on the way are made; without it a
+    ''' missing key gives False, and so does any failure.
+    ''' </summary>
+    Friend Function WriteRegStr(ByVal Hive As RegistryHive, ByVal Key As String, ByVal ValueName As String, ByVal Value As String, Optional ByVal CreateKey As Boolean = True) As Boolean
+        Try
+            Dim Root As RegistryKey = RegistryKey.OpenBaseKey(Hive, RegistryView.Default)
+            Dim Object1 As RegistryKey
+            If CreateKey Then
+                Object1 = Root.CreateSubKey(Key)
+            Else
+                Object1 = Root.OpenSubKey(Key, True)
+            End If
+            If Object1 Is Nothing Then Return False
+            Object1.SetValue(ValueName, Value, RegistryValueKind.String)
+            Object1.Close()
+            Return True
+        Catch Ex As Exception
+            Return False
+        End Try
+    End Function
+
+    Friend Function StringToStream(ByVal Input As String) As Stream
+        Return New MemoryStream(Encoding.UTF8.GetBytes(GStr(Input)))
+    End Function
+
+    ''' <summary>
+    ''' Reads the whole stream from its start.
+    ''' </summary>
+    Friend Function StreamToString(ByVal Input As Stream) As String
+        Input.Position = 0
+        Return New StreamReader(Input).ReadToEnd()
+    End Function
+
+    Friend Function StringToByteArray(ByVal Input As String) As Byte()
+        Return Encoding.Default.GetBytes(GStr(Input))
+    End Function
+
+    Friend Function NoDashes(ByVal Input As String) As String
+        Return GStr(Input).Replace("-", "")
+    End Function
+
+    ''' <summary>
+    ''' Groups of four joined by dashes: a 20-character serial shows as 24 characters.
+    ''' </summary>
+    Friend Function PutDashes(ByVal Input As String) As String
+        Dim strAns As String = NoDashes(Input)
+        For i As Integer = ((strAns.Length - 1) \ 4) * 4 To 4 Step -4
+            strAns = strAns.Insert(i, "-")
+        Next
+        Return strAns
+    End Function
+
+    ''' <summary>
+    ''' The serial's alphabet, as GetRandVal draws it: "0" is the zero digit, and I, O and 1 are
+    ''' left out. Numbers are written with it in base 33, so one character holds up to 32 and two
+    ''' hold up to 1088.
+    ''' </summary>
+    Private Const SerialDigits As String = "0ABCDEFGHJKLMNPQRSTUVWXYZ23456789"
+
+    Friend Function NumToStr(ByVal Number As Integer) As String
+        Dim strAns As String = ""
+        Do
+            strAns = SerialDigits.Chars(Number Mod SerialDigits.Length) & strAns
+            Number = Number \ SerialDigits.Length
+        Loop While Number > 0
+        Return strAns
+    End Function
+
+    ''' <summary>
+    ''' The inverse of NumToStr; a character outside the alphabet counts as 0.
+    ''' </summary>
+    Friend Function StrToNum(ByVal Input As String) As Integer
+        Dim intAns As Integer = 0
+        For Each c As Char In GStr(Input).ToUpper
+            intAns = intAns * SerialDigits.Length + Math.Max(SerialDigits.IndexOf(c), 0)
+        Next
+        Return intAns
+    End Function
+
+    ''' <summary>
+    ''' Each character's byte in the default code page as two hex digits.
+    ''' </summary>
+    Friend Function EncodeHex(ByVal Input As String) As String
+        Return ByteArrayToHexString(StringToByteArray(Input))
+    End Function
+
+    Friend Function DecodeHex(ByVal Input As String) As String
+        Dim bytes(GStr(Input).Length \ 2 - 1) As Byte
+        For i As Integer = 0 To bytes.Length - 1
+            bytes(i) = Convert.ToByte(Input.Substring(i * 2, 2), 16)
+        Next
+        Return Encoding.Default.GetString(bytes)
+    End Function
+
+    Friend Function ByteArrayToHexString(ByVal Input() As Byte) As String
+        Dim sb As New StringBuilder(Input.Length * 2)
+        For Each b As Byte In Input
+            sb.Append(b.ToString("X2"))
+        Next
+        Return sb.ToString
+    End Function
+
+    ''' <summary>
+    ''' True when the file exists and cannot be opened for this process alone.
+    ''' </summary>
+    Friend Function IsFileInUse(ByVal Path As String) As Boolean
+        If Not File.Exists(Path) Then Return False
+        Try
+            Using f As New FileStream(Path, FileMode.Open, FileAccess.ReadWrite, FileShare.None)
+            End Using
+            Return False
+        Catch ex As IOException
+            Return True
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' The vendor's own machines are not known to this library, so no machine counts as one.
+    ''' </summary>
+    Friend Function IsDR1Machine() As Boolean
+        Return False
+    End Function
+
+    ''' <summary>
+    ''' Pings running now, and what each finished ping found (a Host with Alive set).
+    ''' </summary>
+    Friend ActiveWorkers As Integer = 0
+    Friend HostResults As ArrayList = ArrayList.Synchronized(New ArrayList)
+
+    Friend Function SendPing(ByVal IP As String, ByVal Timeout As Integer) As Boolean
+        Try
+            Using objPing As New Net.NetworkInformation.Ping
+                Return objPing.Send(IP, Timeout).Status = Net.NetworkInformation.IPStatus.Success
+            End Using
+        Catch ex As Exception
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Pings every address 1 to 254 of Address's network (its first three bytes), each through a
+    ''' Host, and waits until each ping has come back or timed out.
+    ''' </summary>
+    Friend Sub InitializePartialNetwork(ByVal Address As System.Net.IPAddress)
+        Dim bytes() As Byte = Address.GetAddressBytes
+        If Not HostResults.IsSynchronized Then HostResults = ArrayList.Synchronized(HostResults)
+        Dim intStart As Integer = HostResults.Count
+        For i As Integer = 1 To 254
+            bytes(3) = CByte(i)
+            Dim objHost As New Host(New System.Net.IPAddress(bytes).ToString, Guid.NewGuid)
+        Next
+        Dim dtLimit As Date = Now.AddSeconds(30)
+        Do While HostResults.Count - intStart < 254 And Now < dtLimit
+            Threading.Thread.Sleep(20)
+        Loop
+    End Sub
+
+    ''' <summary>
+    ''' Lists the IP of each live host in HostResults and counts them.
+    ''' </summary>
+    Friend Sub GetARPCache(ByRef Computers As ArrayList, ByRef Count As Integer)
+        For Each objHost As Host In HostResults.ToArray
+            If objHost.Alive Then Computers.Add(objHost.IP)
+        Next
+        Count = Computers.Count
+    End Sub
+
+    ''' <summary>
+    ''' Settings of the lab client: where logs are gathered, whose logs they are, and whether this
+    ''' station runs in synchronous mode, in which it copies no logs.
+    ''' </summary>
+    Friend TempLocation As String = IO.Path.GetTempPath
+    Friend CredentialsID As String = Environment.UserName
+    Friend Synchronous As Boolean = False
+
+    ''' <summary>
+    ''' The path to reach Path by from other machines. Without mapped drive letters, as here, that
+    ''' is the path itself.
+    ''' </summary>
+    Friend Function UNCPath(ByVal Path As String) As String
+        Return Path
+    End Function
+
 End Module

@@ -5,6 +5,16 @@ Imports Microsoft.Win32
 ''' Host is a Structure, so Add(Me) stores a copy holding TheAlive as it was at that moment.
 ''' </summary>
 Structure Host
+    ''' <summary>
+    ''' Sets the host's address and ID and starts its ping on a thread of its own.
+    ''' </summary>
+    Public Sub New(ByVal IP As String, ByVal ID As Guid)
+        TheIP = IP
+        TheID = ID
+        Dim objThread As New Threading.Thread(AddressOf DoPing)
+        objThread.IsBackground = True
+        objThread.Start()
+    End Sub
     Private Sub DoPing()
         General.ActiveWorkers = General.ActiveWorkers + 1
         TheAlive = General.SendPing(IP, 1000)

@@ -1037,7 +1037,7 @@ Public Class Registration
         End Select
     End Function
 
-    Public Function GetCompositeCode(ByVal Seed As String, Optional ByVal Base As String = "WK2XM5UIFS9M6LJK7SKL", Optional ByVal Encrypted As Boolean = False) As String
+    Public Shared Function GetCompositeCode(ByVal Seed As String, Optional ByVal Base As String = "WK2XM5UIFS9M6LJK7SKL", Optional ByVal Encrypted As Boolean = False) As String
         Base = General.NoDashes(Base)
         Seed = General.NoDashes(Seed)
         Dim intBaseCharacter As Integer

@@ -98,4 +98,34 @@ Public Class StuCfg
         Next
     End Sub
 
+    ''' <summary>
+    ''' Reads a registry string under the hive named as in "LOCAL_MACHINE" or "CURRENT_USER";
+    ''' Default when it is missing.
+    ''' </summary>
+    Private Function RegKey(ByVal Hive As String, ByVal Key As String, ByVal ValueName As String, ByVal [Default] As String) As String
+        Dim strValue As String = General.ReadRegStr(HiveFromName(Hive), Key, ValueName)
+        Return If(strValue = "", [Default], strValue)
+    End Function
+
+    Private Sub SetRegKey(ByVal Hive As String, ByVal Key As String, ByVal ValueName As String, ByVal Value As String)
+        General.WriteRegStr(HiveFromName(Hive), Key, ValueName, Value, True)
+    End Sub
+
+    Private Function HiveFromName(ByVal Hive As String) As Microsoft.Win32.RegistryHive
+        Return [Enum].Parse(GetType(Microsoft.Win32.RegistryHive), Hive.Replace("HKEY_", "").Replace("_", ""), True)
+    End Function
+
 End Class
+
+Namespace Configuration.Settings
+    Public Class SettingDirectoryLocations
+        ''' <summary>
+        ''' The local temporary folder, without a trailing separator.
+        ''' </summary>
+        Public Shared ReadOnly Property Temp() As String
+            Get
+                Return IO.Path.GetTempPath.TrimEnd(IO.Path.DirectorySeparatorChar)
+            End Get
+        End Property
+    End Class
+End Namespace
