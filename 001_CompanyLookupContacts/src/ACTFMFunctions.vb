@@ -1,4 +1,3 @@
-Imports System.Text.RegularExpressions
 Imports System.IO
 Imports System.Web
 Imports System.Windows.Forms
@@ -27,6 +26,13 @@ Partial Module ACTFMFunctions
 	''' call throws, and that overload returns False.
 	''' </summary>
 	Private wsh As Object
+
+	''' <summary>
+	''' Sets wsh to the Windows Script Host shell, once the plug-in has started.
+	''' </summary>
+	Friend Sub StartShell()
+		If wsh Is Nothing Then wsh = CreateObject("WScript.Shell")
+	End Sub
 #Region "HistoryFunctions"
 
 #Region "CreateNoteFunctions"

@@ -696,6 +696,14 @@ Partial Public Module General
         Return strInput = "TRUE" OrElse strInput = "YES" OrElse strInput = "Y" OrElse strInput = "ON"
     End Function
 
+    ''' <summary>
+    ''' A date as it is, or text read as a date; anything else throws.
+    ''' </summary>
+    Public Function GDate(ByVal Input As Object) As Date
+        If TypeOf Input Is Date Then Return CDate(Input)
+        Return CDate(GStr(Input))
+    End Function
+
     Private objRandom As New Random
 
     ''' <summary>
