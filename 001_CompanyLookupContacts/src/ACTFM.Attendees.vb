@@ -33,6 +33,14 @@ Partial Module ACTFMFunctions
         Catch ex As Exception
         End Try
         Try
+            If TypeOf LinkTo Is Act.Framework.Contacts.ContactList Then
+                tmpOpp.SetContacts(LinkTo)
+            Else
+                tmpOpp.SetContacts(ACTFM.Contacts.GetContactsByID(Nothing, {LinkTo.ID}))
+            End If
+        Catch ex As Exception
+        End Try
+        Try
             tmpOpp.Status = Act.Framework.Opportunities.OpportunityStatus.Open
         Catch ex As Exception
         End Try

@@ -37,7 +37,7 @@ Partial Module ACTFMFunctions
         ' With zero rows these bounds are -1, which gives empty arrays, and empty arrays are
         ' passed on to ACTGetCompanies.
         Dim ColumnNames(Count - 1) As String
-        Dim Values(Count - 1) As Object
+        Dim Values(Count - 1) As String
         Dim LogicalOperators(Count - 1) As LogicalOperator
         Dim cDataRow As DataRow
         Dim i As Integer

@@ -118,7 +118,6 @@ Namespace Act.Framework
             End Set
         End Property
 
-        Public Property ManageUserID As Guid
         Public Property IsPrivate As Boolean
         Public Property Details As String
         Public Property Attachment As SupplementalFiles.Attachment

@@ -123,8 +123,10 @@ Namespace Act.Framework.MutableEntities
             Return objCopy
         End Function
 
+        Public Property ManageUserID As Guid
+
         Public Sub SetRecordManager(ByVal User As User)
-            Values("MANAGEUSERID") = User.ID
+            ManageUserID = User.ID
         End Sub
     End Class
 
@@ -447,7 +449,6 @@ Namespace Act.Framework.Opportunities
 
         Public Sub SetManager(ByVal User As User, ByVal Features As Features)
             SetRecordManager(User)
-            Update()
         End Sub
 
         Public Sub SetContacts(ByVal Contacts As ContactList)
