@@ -247,6 +247,7 @@ Namespace Act.Framework.Histories
             objHistory.CompanyList = Companies
             objHistory.OpportunityList = Opportunities
             objHistory.ManageUserID = ManagerID
+            If objHistory.Linked.Values.All(Function(l) l.Count = 0) Then Throw New ArgumentException("A history must belong to a contact, group, company or opportunity.")
             Return objHistory
         End Function
 
