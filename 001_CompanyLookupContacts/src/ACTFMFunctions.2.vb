@@ -13,6 +13,13 @@ Partial Module ACTFMFunctions
     Private MyUsers As User()
 
     ''' <summary>
+    ''' Forgets the cached users, as when the module is reloaded.
+    ''' </summary>
+    Friend Sub ForgetUsers()
+        MyUsers = Nothing
+    End Sub
+
+    ''' <summary>
     ''' Returns the new history ID as text on success. On any failure it returns the accumulated
     ''' step log plus the messages and stack traces of the whole exception chain, so callers must
     ''' check whether the result parses as a Guid.

@@ -19,5 +19,6 @@ Public Class CompanyLookupContactsPlugin
 
     Public Sub OnUnLoad() Implements Act.UI.IPlugin.OnUnLoad
         ACTFMFunctions.ACTFM = Nothing
+        ACTFMFunctions.ForgetUsers()
     End Sub
 End Class

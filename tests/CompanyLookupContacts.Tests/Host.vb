@@ -16,6 +16,7 @@ Public Class Host
     Public Sub New()
         Bob("Secondary E-mail") = "bob.home@example.org"
         Bob.Update()
+        Plugin.OnUnLoad()
         Plugin.OnLoad(New Act.UI.ActApplication(Framework))
         Assert.Same(Framework, ACTFM)
     End Sub
