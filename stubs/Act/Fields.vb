@@ -179,24 +179,6 @@ Namespace Act.Framework.Companies
     End Class
 End Namespace
 
-Namespace Act.Framework.Groups
-    Public Class GroupFieldDescriptor
-        Inherits MutableEntityFieldDescriptor
-        Public Sub New(ByVal DisplayName As String, ByVal ColumnName As String, ByVal FieldType As Database.FieldDataType, ByVal Length As Integer)
-            MyBase.New(DisplayName, ColumnName, "TBL_GROUP", FieldType, Length)
-        End Sub
-    End Class
-End Namespace
-
-Namespace Act.Framework.Opportunities
-    Public Class OpportunityFieldDescriptor
-        Inherits MutableEntityFieldDescriptor
-        Public Sub New(ByVal DisplayName As String, ByVal ColumnName As String, ByVal FieldType As Database.FieldDataType, ByVal Length As Integer)
-            MyBase.New(DisplayName, ColumnName, "TBL_OPPORTUNITY", FieldType, Length)
-        End Sub
-    End Class
-End Namespace
-
 Namespace Act.Framework
     Public Enum RecordType
         Contact = 1
@@ -245,22 +227,22 @@ Namespace Act.Framework
             New Companies.CompanyFieldDescriptor("Edit Date", "EDITDATE", Database.FieldDataType.DateTimeField, 22),
             New Companies.CompanyFieldDescriptor("Create Date", "CREATEDATE", Database.FieldDataType.DateTimeField, 22)}
 
-        Friend ReadOnly GroupFields As Groups.GroupFieldDescriptor() = {
-            New Groups.GroupFieldDescriptor("Group Name", "NAME", Database.FieldDataType.Character, 128),
-            New Groups.GroupFieldDescriptor("Description", "DESCRIPTION", Database.FieldDataType.Character, 128),
-            New Groups.GroupFieldDescriptor("Edit Date", "EDITDATE", Database.FieldDataType.DateTimeField, 22),
-            New Groups.GroupFieldDescriptor("Create Date", "CREATEDATE", Database.FieldDataType.DateTimeField, 22)}
+        Friend ReadOnly GroupFields As MutableEntityFieldDescriptor() = {
+            New MutableEntityFieldDescriptor("Group Name", "NAME", "TBL_GROUP", Database.FieldDataType.Character, 128),
+            New MutableEntityFieldDescriptor("Description", "DESCRIPTION", "TBL_GROUP", Database.FieldDataType.Character, 128),
+            New MutableEntityFieldDescriptor("Edit Date", "EDITDATE", "TBL_GROUP", Database.FieldDataType.DateTimeField, 22),
+            New MutableEntityFieldDescriptor("Create Date", "CREATEDATE", "TBL_GROUP", Database.FieldDataType.DateTimeField, 22)}
 
-        Friend ReadOnly OpportunityFields As Opportunities.OpportunityFieldDescriptor() = {
-            New Opportunities.OpportunityFieldDescriptor("Opportunity Name", "NAME", Database.FieldDataType.Character, 128),
-            New Opportunities.OpportunityFieldDescriptor("Status", "STATUSNUM", Database.FieldDataType.IntegerField, 10),
-            New Opportunities.OpportunityFieldDescriptor("Stage", "STAGE", Database.FieldDataType.Character, 64),
-            New Opportunities.OpportunityFieldDescriptor("Estimated Close Date", "ESTIMATEDCLOSEDATE", Database.FieldDataType.DateField, 10),
-            New Opportunities.OpportunityFieldDescriptor("Open Date", "OPENDATE", Database.FieldDataType.DateTimeField, 22),
-            New Opportunities.OpportunityFieldDescriptor("Total", "TOTAL", Database.FieldDataType.CurrencyField, 19),
-            New Opportunities.OpportunityFieldDescriptor("Private", "ISPRIVATE", Database.FieldDataType.Boolean, 1),
-            New Opportunities.OpportunityFieldDescriptor("Edit Date", "EDITDATE", Database.FieldDataType.DateTimeField, 22),
-            New Opportunities.OpportunityFieldDescriptor("Create Date", "CREATEDATE", Database.FieldDataType.DateTimeField, 22)}
+        Friend ReadOnly OpportunityFields As MutableEntityFieldDescriptor() = {
+            New MutableEntityFieldDescriptor("Opportunity Name", "NAME", "TBL_OPPORTUNITY", Database.FieldDataType.Character, 128),
+            New MutableEntityFieldDescriptor("Status", "STATUSNUM", "TBL_OPPORTUNITY", Database.FieldDataType.IntegerField, 10),
+            New MutableEntityFieldDescriptor("Stage", "STAGE", "TBL_OPPORTUNITY", Database.FieldDataType.Character, 64),
+            New MutableEntityFieldDescriptor("Estimated Close Date", "ESTIMATEDCLOSEDATE", "TBL_OPPORTUNITY", Database.FieldDataType.DateField, 10),
+            New MutableEntityFieldDescriptor("Open Date", "OPENDATE", "TBL_OPPORTUNITY", Database.FieldDataType.DateTimeField, 22),
+            New MutableEntityFieldDescriptor("Total", "TOTAL", "TBL_OPPORTUNITY", Database.FieldDataType.CurrencyField, 19),
+            New MutableEntityFieldDescriptor("Private", "ISPRIVATE", "TBL_OPPORTUNITY", Database.FieldDataType.Boolean, 1),
+            New MutableEntityFieldDescriptor("Edit Date", "EDITDATE", "TBL_OPPORTUNITY", Database.FieldDataType.DateTimeField, 22),
+            New MutableEntityFieldDescriptor("Create Date", "CREATEDATE", "TBL_OPPORTUNITY", Database.FieldDataType.DateTimeField, 22)}
 
         Friend Function FieldsOf(ByVal EntityType As Type) As Database.FieldDescriptor()
             If GetType(Contacts.Contact).IsAssignableFrom(EntityType) Then Return ContactFields
