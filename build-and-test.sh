@@ -14,4 +14,4 @@ locale -a | grep -qi '^en_US.iso88591$' || localedef -i en_US -f ISO-8859-1 en_U
 # Encryption.vb's bytes round-trip only through a single-byte default encoding.
 export LANG=en_US.ISO-8859-1 LC_ALL=en_US.ISO-8859-1 MONO_IOMAP=all
 dotnet build CompanyLookupContacts.slnx
-xvfb-run -a dotnet test CompanyLookupContacts.slnx --no-build
+xvfb-run -a dotnet test CompanyLookupContacts.slnx --no-build -m:1
