@@ -16,9 +16,10 @@ Public Class frmRegister
     Private Sub frmRegister_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         Me.Text = "Register " & ProdName
         Me.PictureBox1.Image = My.Resources.logo
-        Me.txtSerial.Text = StoredCodes().GetSerial()
+        Dim objStored As Registration = StoredCodes()
+        Me.txtSerial.Text = objStored.GetSerial()
         Me.txtMachineCode.Text = GetMachineCode()
-        Me.txtActivationCode.Text = GetActivationCode()
+        Me.txtActivationCode.Text = objStored.GetActivationCode()
     End Sub
 
     ''' <summary>

@@ -384,7 +384,7 @@ Namespace Act.Framework.Activities
     End Class
 
     ''' <summary>
-    ''' A new activity being filled in; Update saves it as an Activity.
+    ''' A new activity being filled in; Update saves it with its contacts and organizer.
     ''' </summary>
     Public Class ActivityTemplate
         Inherits Activity
@@ -409,18 +409,6 @@ Namespace Act.Framework.Activities
             If Organizer IsNot Nothing Then OrganizerID = Organizer.UserId
             MyBase.Update()
         End Sub
-        Friend Overrides Function Copy() As MutableEntities.MutableEntity
-            Dim objActivity As New Activity
-            For Each objProperty As Reflection.PropertyInfo In GetType(Activity).GetProperties
-                If objProperty.CanWrite AndAlso objProperty.DeclaringType IsNot GetType(MutableEntities.MutableEntity) AndAlso objProperty.GetIndexParameters.Length = 0 Then objProperty.SetValue(objActivity, objProperty.GetValue(Me))
-            Next
-            objActivity.ID = ID
-            objActivity.Framework = Framework
-            objActivity.Store = Store
-            objActivity.Linked = Linked.ToDictionary(Function(k) k.Key, Function(k) New List(Of Guid)(k.Value))
-            objActivity.Values = New Dictionary(Of String, Object)(Values, StringComparer.OrdinalIgnoreCase)
-            Return objActivity
-        End Function
     End Class
 
     Public Class ActivityList
