@@ -14,4 +14,5 @@ locale -a | grep -qi '^en_US.iso88591$' || localedef -i en_US -f ISO-8859-1 en_U
 # Encryption.vb's bytes round-trip only through a single-byte default encoding.
 export LANG=en_US.ISO-8859-1 LC_ALL=en_US.ISO-8859-1 MONO_IOMAP=all
 dotnet build CompanyLookupContacts.slnx
-xvfb-run -a dotnet test CompanyLookupContacts.slnx --no-build -m:1
+# -noreset keeps the X server up between the test processes, so the second one can open the display.
+xvfb-run -a -s "-noreset -screen 0 1280x1024x24" dotnet test CompanyLookupContacts.slnx --no-build -m:1
