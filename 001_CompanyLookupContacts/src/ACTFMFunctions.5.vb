@@ -226,7 +226,7 @@ errHandler:
             End If
 
             'Insert into the criteria
-            If FieldValue(i) = "" Then
+            If GStr(FieldValue(i)) = "" Then
                 ' An empty value becomes a Does Not Contain Data test unless ContainsData was
                 ' asked for, so the only way to test for presence is to pass "" with ContainsData.
                 If SearchType <> OperatorEnum.ContainsData Then

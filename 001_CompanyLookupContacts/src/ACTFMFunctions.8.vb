@@ -297,7 +297,7 @@ Partial Module ACTFMFunctions
                     ' An empty value is read as a search for blanks, so the operator becomes
                     ' DoesNotHaveData. This writes into the caller's SearchType array, and the new
                     ' operator stays there after the call. A HasData operator is left alone.
-                    If (FieldValue(i) = "" Or FieldValue(i) = String.Empty Or FieldValue(i) = Nothing) And SearchType(i) <> Act.Framework.Lookups.OperatorEnum.HasData Then
+                    If (GStr(FieldValue(i)) = "" Or GStr(FieldValue(i)) = String.Empty Or GStr(FieldValue(i)) = Nothing) And SearchType(i) <> Act.Framework.Lookups.OperatorEnum.HasData Then
                         ' if no value passed, assume user is looking for blanks.
                         SearchType(i) = Act.Framework.Lookups.OperatorEnum.DoesNotHaveData
                         lValue = Act.Framework.Lookups.ValueEnum.GetsData

@@ -15,6 +15,7 @@ Public Class LookupTests
         Assert.Null(ACTGetContact("E-mail", "nobody@example.org"))
         Assert.Equal(H.Bob.ID, ACTGetContact({"City", "E-mail"}, New Object() {"Boston", "bob@northwind.example"}).ID)
         Assert.Equal(H.Ann.ID, ACTGetContact("Newsletter", True).ID)
+        Assert.Equal(H.Bob.ID, ACTGetContact({"Newsletter", "City"}, New Object() {False, "Boston"}).ID)
     End Sub
 
     <Fact>
@@ -96,9 +97,13 @@ Public Class LookupTests
 
     <Fact>
     Public Sub OpportunityLookups()
-        H.NewOpportunity("Big Deal", 1000)
+        Dim objBig As Opportunity = H.NewOpportunity("Big Deal", 1000)
         H.NewOpportunity("Small Deal", 50)
         Assert.Equal("Big Deal", Host.Names(ACTGetOpportunities({"Opportunity Name"}, New Object() {"Big Deal"})))
+        Assert.Equal("Big Deal", Host.Names(ACTGetOpportunities({"Total"}, New Object() {"500"}, {LogicalOperator.None}, {OperatorEnum.GreaterThan}, {0}, {0})))
+        objBig.IsPrivate = True
+        objBig.Update()
+        Assert.Equal("Big Deal", Host.Names(ACTGetOpportunities({"Opportunity Name", "Private"}, New Object() {"Deal", "True"}, {LogicalOperator.And, LogicalOperator.None}, {OperatorEnum.Contains, OperatorEnum.EqualTo}, {0, 0}, {0, 0})))
         Assert.Equal(2, ACTGetOpportunities(Nothing, Nothing).Length)
         Assert.Empty(ACTGetOpportunities({"Opportunity Name"}, New Object() {"None"}))
         Dim colFound As OpportunityList = ACTGetOpportunities({"Opportunity Name", "Opportunity Name"}, New Object() {"Big", "Small"}, {LogicalOperator.Or, LogicalOperator.None}, {OperatorEnum.StartsWith, OperatorEnum.StartsWith}, {0, 0}, {0, 0}, ACTGetSortCriteriaDesc("Opportunity Name", "Opportunity"))
