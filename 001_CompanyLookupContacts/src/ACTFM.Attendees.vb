@@ -57,8 +57,8 @@ Partial Module ACTFMFunctions
         Catch ex As Exception
         End Try
         Try
-            ' Products, manager, Amount and OpenDate are set after this call, and no further
-            ' Update follows in this function.
+            ' Products, manager, Amount and OpenDate are set after this call; a second Update
+            ' at the end saves them.
             tmpOpp.Update()
         Catch ex As Exception
         End Try
@@ -119,6 +119,10 @@ Partial Module ACTFMFunctions
         End Try
         Try
             tmpOpp.OpenDate = Date.Now
+        Catch ex As Exception
+        End Try
+        Try
+            tmpOpp.Update()
         Catch ex As Exception
         End Try
         ' The result may be Nothing, so callers must check it.

@@ -144,6 +144,7 @@ Public Class CreateTests
         Assert.True(objSaved.IsPrivate)
         Assert.Equal("Bob Stone", Host.Names(objSaved.GetContacts(Nothing)))
         Assert.Equal(2.0, objSaved.GetProducts.Single.Quantity)
+        Assert.Equal(20D, objSaved.Amount)
         Assert.Throws(Of IndexOutOfRangeException)(Function() ACTCreateOpportunity(H.Bob, "No such stage", 50, Today, False, 0, 9, 0))
     End Sub
 End Class
