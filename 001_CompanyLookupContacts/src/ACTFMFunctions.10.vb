@@ -42,7 +42,7 @@ Partial Module ACTFMFunctions
             Return FieldType.Number
         ElseIf TypeOf (Data) Is Double Then
             Return FieldType.Decimal
-        ElseIf TypeOf (Data) Is Date Then
+        ElseIf TypeOf (Data) Is Date AndAlso CDate(Data).TimeOfDay = TimeSpan.Zero Then
             Return FieldType.Date
         ElseIf TypeOf (Data) Is DateTime Then
             Return FieldType.DateTime

@@ -138,24 +138,25 @@ Partial Module ACTFMFunctions
                         ' The key column is built from the requested object type, e.g. "Contact"
                         ' gives "CONTACTID".
                         Dim rIDField As String = MyField.RequestedObjectType.ToUpper + "ID"
-                        Dim dbConn As New SqlClient.SqlConnection(GetConnectionString())
-                        dbConn.Open()
+                        Using dbConn As New SqlClient.SqlConnection(GetConnectionString())
+                            dbConn.Open()
 
-                        ' A column with a type discriminator is shared between field types, so the
-                        ' row is also filtered by the discriminator value.
-                        If dbTypeColumn.Trim.Length = 0 Then
-                            Dim SQLCmd As New SqlClient.SqlCommand("SELECT [" & dbColumnName & "] FROM [" & dbTableName & "] WHERE [" & rIDField & "] = @ID", dbConn)
-                            SQLCmd.Parameters.AddWithValue("@ID", ACTObject.ID.ToString)
-                            val = SQLCmd.ExecuteScalar
-                            SQLCmd.Dispose()
-                        Else
-                            Dim SQLCmd As New SqlClient.SqlCommand("SELECT [" & dbColumnName & "] FROM [" & dbTableName & "] WHERE [" & rIDField & "] = @ID AND [" & dbTypeColumn & "] = @TypeValue", dbConn)
-                            SQLCmd.Parameters.AddWithValue("@ID", ACTObject.ID.ToString)
-                            SQLCmd.Parameters.AddWithValue("@TypeValue", dbTypeValue)
-                            val = SQLCmd.ExecuteScalar
-                            SQLCmd.Dispose()
-                        End If
-                        dbConn.Close()
+                            ' A column with a type discriminator is shared between field types, so the
+                            ' row is also filtered by the discriminator value.
+                            If dbTypeColumn.Trim.Length = 0 Then
+                                Dim SQLCmd As New SqlClient.SqlCommand("SELECT [" & dbColumnName & "] FROM [" & dbTableName & "] WHERE [" & rIDField & "] = @ID", dbConn)
+                                SQLCmd.Parameters.AddWithValue("@ID", ACTObject.ID.ToString)
+                                val = SQLCmd.ExecuteScalar
+                                SQLCmd.Dispose()
+                            Else
+                                Dim SQLCmd As New SqlClient.SqlCommand("SELECT [" & dbColumnName & "] FROM [" & dbTableName & "] WHERE [" & rIDField & "] = @ID AND [" & dbTypeColumn & "] = @TypeValue", dbConn)
+                                SQLCmd.Parameters.AddWithValue("@ID", ACTObject.ID.ToString)
+                                SQLCmd.Parameters.AddWithValue("@TypeValue", dbTypeValue)
+                                val = SQLCmd.ExecuteScalar
+                                SQLCmd.Dispose()
+                            End If
+                            dbConn.Close()
+                        End Using
                     Catch exDB As Exception
                     End Try
                 End If

@@ -185,7 +185,9 @@ Partial Module ACTFMFunctions
                     End If
 
                 Catch ex As Exception
-                    ' On any database error the value is read through the API instead.
+                    ' On any database error the connection is released and the value is read
+                    ' through the API instead.
+                    sqlCon.Dispose()
                     oReturn = Nothing
                     Try
                         oReturn = val.GetValue(ACTObject)
@@ -304,25 +306,25 @@ Partial Module ACTFMFunctions
                 ' caught and leaves 0.
                 If intLength = 0 Then
                     Try
-                        Dim sqlCon As New SqlConnection(GetConnectionString)
-                        sqlCon.Open()
+                        Using sqlCon As New SqlConnection(GetConnectionString)
+                            sqlCon.Open()
 
-                        Dim strEntityName As String = [Enum].GetName(GetType(EntityType), TheEntityType)
+                            Dim strEntityName As String = [Enum].GetName(GetType(EntityType), TheEntityType)
 
-                        intLength = CInt(New SqlCommand("SELECT LENGTH" &
-                        " FROM TBL_SYSCOLUMN AS SC" &
-                        " LEFT JOIN" &
-                        " TBL_SYSTABLE AS ST ON SC.TABLEID = ST.TABLEID" &
-                        " LEFT JOIN" &
-                        " TBL_SYSENTITY_SYSTABLE AS SEST ON ST.TABLEID = SEST.TABLEID" &
-                        " LEFT JOIN" &
-                        " TBL_SYSENTITY AS SE ON SEST.ENTITYID = SE.ENTITYID" &
-                        " WHERE SE.DISPLAYNAME = '" & strEntityName.Replace("'", "''") & "'" &
-                        " AND SC.DISPLAYNAME = '" & FieldName.Replace("'", "''") & "'", sqlCon).ExecuteScalar)
+                            intLength = CInt(New SqlCommand("SELECT LENGTH" &
+                            " FROM TBL_SYSCOLUMN AS SC" &
+                            " LEFT JOIN" &
+                            " TBL_SYSTABLE AS ST ON SC.TABLEID = ST.TABLEID" &
+                            " LEFT JOIN" &
+                            " TBL_SYSENTITY_SYSTABLE AS SEST ON ST.TABLEID = SEST.TABLEID" &
+                            " LEFT JOIN" &
+                            " TBL_SYSENTITY AS SE ON SEST.ENTITYID = SE.ENTITYID" &
+                            " WHERE SE.DISPLAYNAME = '" & strEntityName.Replace("'", "''") & "'" &
+                            " AND SC.DISPLAYNAME = '" & FieldName.Replace("'", "''") & "'", sqlCon).ExecuteScalar)
 
-                        ' The connection is closed only on success. An exception leaves it to the
-                        ' Catch.
-                        sqlCon.Close()
+                            ' The Using block releases the connection on success and on an exception.
+                            sqlCon.Close()
+                        End Using
 
                     Catch ex As Exception
 

@@ -445,10 +445,10 @@ errh:    Return Nothing
                 ' becomes "<temp>\ab.pdf".
                 sFile = (System.IO.Path.GetTempPath & "\" & FileName.ToString.Replace(":", "").Replace("*", "").Replace("?", "").Replace("""", "").Replace("<", "").Replace(">", "").Replace("|", "").Replace("/", "")).Replace("\\", "\")
 
-                ' The last four characters are treated as the extension, e.g. "report.pdf" splits
-                ' into "<temp>\report" and ".pdf".
-                sAttFileName = Mid(sFile, 1, Len(sFile) - 4)
-                sExt = Mid(sFile, Len(sFile) - 3, 4)
+                ' The extension is split off with its dot, e.g. "report.docx" splits into
+                ' "<temp>\report" and ".docx".
+                sExt = System.IO.Path.GetExtension(sFile)
+                sAttFileName = Mid(sFile, 1, Len(sFile) - Len(sExt))
 
                 iIndexPeriod = 0
                 ' Existing temp files are not reused: names go "report - 1.pdf", "report - 2.pdf"
@@ -460,9 +460,9 @@ errh:    Return Nothing
                 Loop
 
                 System.IO.File.WriteAllBytes(sFile, FileBytes)
-                ' The attachment is made from the temp copy but is shown under the original
-                ' FileName.
-                Dim att As Act.Framework.SupplementalFiles.Attachment = ACTFM.SupplementalFileManager.CreateAttachment(Act.Framework.SupplementalFiles.AttachmentMate.LinkedFile, sFile, FileName, False)
+                ' The attachment is made from the temp copy, as a file rather than a link to it,
+                ' and is shown under the original FileName.
+                Dim att As Act.Framework.SupplementalFiles.Attachment = ACTFM.SupplementalFileManager.CreateAttachment(Act.Framework.SupplementalFiles.AttachmentMate.File, sFile, FileName, False)
                 thisActivity.Attachment = att
             End If
 
@@ -657,6 +657,11 @@ errh:    Return Nothing
                 Exit For
             End If
         Next
+        ' The matched user organizes and manages the activity; with no match the current user does.
+        If Not delegator Is Nothing Then
+            actTemplate.Organizer = delegator
+            actTemplate.SetRecordManagerID(chosenUser.ID)
+        End If
 
         actTemplate.Details = Details
 

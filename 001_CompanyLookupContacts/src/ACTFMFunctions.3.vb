@@ -58,10 +58,10 @@ Partial Module ACTFMFunctions
                     attachment = ACTFM.SupplementalFileManager.CreateAttachment(AttachmentMate.File, AttachmentPath, General.JustTheFilename(AttachmentPath), False)
                 Else
                     Dim oWSH As Object = Nothing
-                    ' The name keeps the file's name with its extension text replaced by "lnk", so
-                    ' "report.pdf" gives "report.lnk". GetTempPath already ends in a backslash, so
-                    ' the join yields a doubled one.
-                    newaltLnk = System.IO.Path.GetTempPath() & "\" & General.JustTheFilename(AttachmentPath).Replace(General.JustTheExtension(AttachmentPath), "lnk")
+                    ' The name keeps the file's name with its extension changed to "lnk", so
+                    ' "report.pdf" gives "report.lnk" and "minutes" gives "minutes.lnk".
+                    ' GetTempPath already ends in a backslash, so the join yields a doubled one.
+                    newaltLnk = System.IO.Path.GetTempPath() & "\" & System.IO.Path.ChangeExtension(General.JustTheFilename(AttachmentPath), "lnk")
                     ' This collapses the doubled separator, but it would also cut a leading UNC
                     ' "\\" down to one.
                     newaltLnk = newaltLnk.Replace("\\", "\")
@@ -203,9 +203,11 @@ Partial Module ACTFMFunctions
                     Next
 
                     Dim allStringIDs As New List(Of System.Guid)
-                    For I As Integer = 0 To Contacts.Count - 1
-                        allStringIDs.Add(Contacts(I).ID)
-                    Next
+                    If Not Contacts Is Nothing Then
+                        For I As Integer = 0 To Contacts.Count - 1
+                            allStringIDs.Add(Contacts(I).ID)
+                        Next
+                    End If
                     For I As Integer = 0 To allScheduledForContacts.Count - 1
                         allStringIDs.Add(allScheduledForContacts(I).ID)
                     Next
@@ -244,20 +246,20 @@ Partial Module ACTFMFunctions
                         Exit For
                     End If
                 Next
-
-                For I As Integer = 0 To MyUsers.Length - 1
-                    If MyUsers(I).DisplayName.Trim.ToUpper = ScheduledForUserName.Trim.ToUpper _
-                    Or MyUsers(I).UserLogOn.Trim.ToUpper = ScheduledForUserName.Trim.ToUpper Then
-                        myself = ACTFM.CalendarDelegates.GetCalendarDelegateGrantorByAccessorId(MyUsers(I).ID)
-                        Exit For
-                    End If
-                Next
             Else
-                ' In this branch the passed user becomes the organizer. boss stays Nothing, so the
-                ' record manager ID set here is not applied below.
+                ' A passed user is the record manager; the organizer is still the scheduled-for
+                ' user found below.
                 newCalMgrID = RecordManagerUser.ID
-                myself = ACTFM.CalendarDelegates.GetCalendarDelegateGrantorByAccessorId(RecordManagerUser.ID)
+                boss = ACTFM.CalendarDelegates.GetCalendarDelegateGrantorByAccessorId(RecordManagerUser.ID)
             End If
+
+            For I As Integer = 0 To MyUsers.Length - 1
+                If MyUsers(I).DisplayName.Trim.ToUpper = ScheduledForUserName.Trim.ToUpper _
+                Or MyUsers(I).UserLogOn.Trim.ToUpper = ScheduledForUserName.Trim.ToUpper Then
+                    myself = ACTFM.CalendarDelegates.GetCalendarDelegateGrantorByAccessorId(MyUsers(I).ID)
+                    Exit For
+                End If
+            Next
             '==============================================
 
             If Not myself Is Nothing Then

@@ -172,6 +172,8 @@ errHandler:
 
         sItem = "For i = 0 to FieldName.Length - 1 (" & FieldName.Length - 1 & ")"
         For i = 0 To FieldName.Length - 1
+            ' Each criterion finds its own column; none is carried over from the one before.
+            cColumn = Nothing
 
             'First, get the information about the contact
             'If the item that we're supposed to be retrieving is not a

@@ -28,6 +28,8 @@ Partial Module ACTFMFunctions
             '   in JoiningOperator(), SearchType(), LeftParens(), and RightParens())...
             lStep = "Doing the for i = 0 stuff"
             For I = 0 To FieldName.Length - 1
+                ' Each criterion finds its own column; none is carried over from the one before.
+                lColumn = Nothing
 
                 'Get the DB field name for the specific field
                 lStep = "Getting MyFieldName and MyTableName for passed value:  " & GStr(FieldName(I))
@@ -156,9 +158,9 @@ Partial Module ACTFMFunctions
                 End If
             Next
             Try
-                ' The last criterion must not carry an And/Or joiner. The Try absorbs the case
-                ' where the last slot was left Nothing.
-                lCriteria(lCriteria.Length - 1).LogicalOperator = 0
+                ' The last criterion built must not carry an And/Or joiner. The Try absorbs the
+                ' case where no criterion was built.
+                lCriteria.Last(Function(c) c IsNot Nothing).LogicalOperator = 0
             Catch ex As Exception
             End Try
             Dim cLookup As ContactLookup
@@ -219,6 +221,8 @@ Partial Module ACTFMFunctions
             '   in JoiningOperator(), SearchType(), LeftParens(), and RightParens())...
             lStep = "Doing the for i = 0 stuff"
             For I = 0 To FieldName.Length - 1
+                ' Each criterion finds its own column; none is carried over from the one before.
+                lColumn = Nothing
 
                 'Get the DB field name for the specific field
                 lStep = "Getting MyFieldName and MyTableName for passed value:  " & GStr(FieldName(I))
@@ -307,9 +311,9 @@ Partial Module ACTFMFunctions
                 End If
 
 
-                ' Only the skip marker is checked here, so a criterion is built even when no
-                ' column was found.
-                If GStr(MyValue) <> "[SKIPME]" Then
+                ' As in ACTGetContacts, a criterion is only built when a column was found and
+                ' the value was not marked to be skipped.
+                If lColumn IsNot Nothing AndAlso GStr(MyValue) <> "[SKIPME]" Then
                     lCriteria(I) = New Criteria(JoiningOperator(I), _
                                         LeftParens(I), _
                                         RightParens(I), _
@@ -319,7 +323,7 @@ Partial Module ACTFMFunctions
                 End If
             Next
             Try
-                lCriteria(lCriteria.Length - 1).LogicalOperator = 0
+                lCriteria.Last(Function(c) c IsNot Nothing).LogicalOperator = 0
             Catch ex As Exception
 
             End Try

@@ -59,6 +59,8 @@ Partial Module ACTFMFunctions
         If EmailAddresses Is Nothing Then
             EmailAddresses = New ArrayList
         End If
+        ' No addresses match no contacts.
+        If EmailAddresses.Count = 0 Then Return ACTFM.Contacts.GetContactsByID(Nothing, New Guid() {})
 
         Try
             Dim TotalColumns As Integer
@@ -123,18 +125,20 @@ Partial Module ACTFMFunctions
 
                 ' Secondary criteria fill the tail of the arrays in address order. With
                 ' TotalColumns 8 and 3 addresses, i = 0, 1, 2 lands on 6, 7, 8, the same order
-                ' Values receives them.
-                For i = 0 To EmailAddresses.Count - 1
-                    SecondaryTotalCols = TotalColumns - (EmailAddresses.Count - 1 - i)
-                    Fields.Add(ThisSecondaryColumn.DisplayName.ToString)
-                    Values.Add(CStr(EmailAddresses(i)))
+                ' Values receives them. Without an email-typed secondary column none are added.
+                If Not ThisSecondaryColumn Is Nothing Then
+                    For i = 0 To EmailAddresses.Count - 1
+                        SecondaryTotalCols = TotalColumns - (EmailAddresses.Count - 1 - i)
+                        Fields.Add(ThisSecondaryColumn.DisplayName.ToString)
+                        Values.Add(CStr(EmailAddresses(i)))
 
-                    JoiningOperators(SecondaryTotalCols) = Act.Framework.Lookups.LogicalOperator.Or
-                    SearchTypes(SecondaryTotalCols) = Act.Framework.Lookups.OperatorEnum.EqualTo
-                    LeftParens(SecondaryTotalCols) = 0
-                    RightParens(SecondaryTotalCols) = 0
+                        JoiningOperators(SecondaryTotalCols) = Act.Framework.Lookups.LogicalOperator.Or
+                        SearchTypes(SecondaryTotalCols) = Act.Framework.Lookups.OperatorEnum.EqualTo
+                        LeftParens(SecondaryTotalCols) = 0
+                        RightParens(SecondaryTotalCols) = 0
 
-                Next
+                    Next
+                End If
             End If
 
             ' Every criterion above was set to Or, so the final one must close the chain with
@@ -480,8 +484,7 @@ ErrHandler:
             Next i
 
             ' The array starts with a single Nothing slot, which the first kept activity fills;
-            ' each later one grows the array by one. If nothing is kept, the single Nothing slot
-            ' remains.
+            ' each later one grows the array by one. If nothing is kept, the list is empty.
             Dim CleanActivities(0) As Act.Framework.Activities.Activity
             CleanActivities(0) = Nothing
 
@@ -509,7 +512,7 @@ ErrHandler:
                     End If
                 Next
 
-                Dim MyActivities As New Act.Framework.Activities.ActivityList(CleanActivities, sfd, ListSortDirection.Ascending)
+                Dim MyActivities As New Act.Framework.Activities.ActivityList(If(CleanActivities(0) Is Nothing, New Activity() {}, CleanActivities), sfd, ListSortDirection.Ascending)
 
 
                 Return MyActivities

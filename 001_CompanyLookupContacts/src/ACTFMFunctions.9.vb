@@ -107,13 +107,14 @@ Partial Module ACTFMFunctions
                 End If
 
                 Try
-                    ' If conversion fails, the message is shown regardless of ThrowException or
-                    ' UserInteractive. Data keeps its unconverted value and is still written
-                    ' below.
+                    ' If conversion fails, ThrowException passes the error on; otherwise the
+                    ' message is shown when interactive, and Data keeps its unconverted value and
+                    ' is still written below.
                     Data = GetDataAsTypeForField(Field, Data)
                 Catch ex1 As Exception
+                    If ThrowException Then Throw
                     Try
-                        MsgBox("Error getting data as correct type for " & Field.DisplayName.ToString & "." & vbCrLf & ex1.Message)
+                        If Environment.UserInteractive Then MsgBox("Error getting data as correct type for " & Field.DisplayName.ToString & "." & vbCrLf & ex1.Message)
                     Catch ex2 As Exception
                         MsgBox("Error getting displayname for field." & vbCrLf & ex2.Message)
                     End Try
@@ -132,7 +133,7 @@ Partial Module ACTFMFunctions
                             If Not boolSkipOpportunityFieldsCollection Then
                                 ' Each USERn column maps to index n-1; for example, USER3 goes to
                                 ' OpportunityFields(2). A matching column outside USER1 to USER8
-                                ' falls through with no write.
+                                ' is written through Field.SetValue.
                                 Select Case Field.ColumnName.ToUpper
                                     Case "USER1"
                                         ACTObject.OpportunityFields(0) = Data
@@ -150,6 +151,8 @@ Partial Module ACTFMFunctions
                                         ACTObject.OpportunityFields(6) = Data
                                     Case "USER8"
                                         ACTObject.OpportunityFields(7) = Data
+                                    Case Else
+                                        Field.SetValue(ACTObject, Data)
                                 End Select
                             Else
                                 Field.SetValue(ACTObject, Data)
@@ -192,9 +195,9 @@ Partial Module ACTFMFunctions
 
                                 Dim success As Boolean = False
                                 ' The retry type is read from the first write's message (ex), not
-                                ' from the trimming failure. The value is converted through GVal,
-                                ' and a message appears only when no retry succeeds and the
-                                ' session is interactive.
+                                ' from the trimming failure. The value is converted through GVal.
+                                ' When no retry succeeds, ThrowException passes the first error on;
+                                ' otherwise a message appears when the session is interactive.
                                 If IsInStr(ex.Message, "System.Int32") Then
                                     Try
                                         Field.SetValue(ACTObject, CInt(GVal(Data)))
@@ -214,6 +217,7 @@ Partial Module ACTFMFunctions
                                     Catch exInner As Exception
                                     End Try
                                 End If
+                                If Not success And ThrowException Then Throw ex
                                 Try
                                     If Not success And Environment.UserInteractive Then MsgBox("Error setting value of field """ & Field.DisplayName.ToString & """ to """ & Data & """." & vbCrLf & ex.Message)
                                 Catch exMsgBox As Exception

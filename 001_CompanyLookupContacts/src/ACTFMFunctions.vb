@@ -280,10 +280,10 @@ ErrorHandler:
 																	 General.JustTheFilename(AttachmentPath))
 				Else
 					wshShortcut = Nothing
-					' Builds a temp .lnk named after the missing file, with its extension text
-					' swapped for "lnk". GetTempPath already ends in a separator, so this join
+					' Builds a temp .lnk named after the missing file, with its extension changed
+					' to "lnk". GetTempPath already ends in a separator, so this join
 					' yields a doubled backslash that the next line collapses.
-					s = Path.GetTempPath & "\" & General.JustTheFilename(AttachmentPath).Replace(General.JustTheExtension(AttachmentPath), "lnk")
+					s = Path.GetTempPath & "\" & Path.ChangeExtension(General.JustTheFilename(AttachmentPath), "lnk")
 					' Collapsing "\\" also strips a leading UNC prefix, for example
 					' "\\srv\tmp\\a.lnk" becomes "\srv\tmp\a.lnk". The check below restores it to
 					' "\\srv\tmp\a.lnk".

@@ -76,6 +76,10 @@ Public Class FieldTests
         SetDataWithField(H.Ann, objField, "02101")
         Assert.Equal("02101", objField.GetValue(H.Ann))
         SetDataWithField(H.Ann, Nothing, "ignored", True)
+        Dim objOpportunity As Opportunity = H.NewOpportunity("Big Deal", 1000)
+        Dim objUserField As New Act.Framework.MutableEntities.MutableEntityFieldDescriptor("Region", "USER10", "TBL_OPPORTUNITY", Act.Framework.Database.FieldDataType.Character, 32)
+        SetDataWithField(objOpportunity, objUserField, "West")
+        Assert.Equal("West", objUserField.GetValue(objOpportunity))
     End Sub
 
     <Fact>

@@ -17,7 +17,7 @@ Public Class ListTests
         Assert.Equal("inside", colFiltered(0).Regarding)
         Assert.Equal(1, colFiltered.Count)
         Dim colNone As ActivityList = ACTGetActivities(#2027-01-01#, #2027-01-02#)
-        Assert.Null(colNone(0))
+        Assert.Equal(0, colNone.Count)
     End Sub
 
     <Fact>

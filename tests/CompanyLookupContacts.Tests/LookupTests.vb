@@ -37,6 +37,10 @@ Public Class LookupTests
         Assert.Equal("Ann Lee", Host.Names(ACTGetContacts(colFields, colValues, colJoins, colOps, {1, 0, 0}, {0, 1, 0})))
         Assert.Equal("Ann Lee,Bob Stone", Host.Names(ACTGetContacts({"City"}, New Object() {"Boston"}, {LogicalOperator.None}, {OperatorEnum.EqualTo}, {0}, {0}, ACTGetSortCriteria("Contact", "Contact"))))
         Assert.Null(ACTGetContacts({"City", " "}, New Object() {"Boston", "x"}, colJoins, colOps, {0, 0}, {0, 0}))
+        ' A criterion whose field has no column is left out instead of reusing the one before.
+        Dim colAnd As LogicalOperator() = {LogicalOperator.And, LogicalOperator.None}
+        Assert.Equal("Ann Lee,Bob Stone", Host.Names(ACTGetContacts({"City", "Secondary Phone"}, New Object() {"Boston", "555"}, colAnd, {OperatorEnum.EqualTo, OperatorEnum.EqualTo}, {0, 0}, {0, 0})))
+        Assert.Equal("Ann Lee,Bob Stone", Host.Names(ACTGetContacts({"City", "No Such Field"}, New Object() {"Boston", ""}, colAnd, {OperatorEnum.EqualTo, OperatorEnum.EqualTo}, {0, 0}, {0, 0})))
     End Sub
 
     <Fact>
@@ -74,6 +78,7 @@ Public Class LookupTests
     Public Sub ACTGetContactsByEmailMatchesEveryEmailField()
         Assert.Equal("Ann Lee,Cal Reyes", Host.Names(ACTGetContactsByEmail(New ArrayList({"ann@northwind.example", "cal@contoso.example"}), True, False, False)))
         Assert.Equal("Bob Stone", Host.Names(ACTGetContactsByEmail(New ArrayList({"bob.home@example.org"}), True, False, True)))
+        Assert.Equal(0, ACTGetContactsByEmail(Nothing, True, False, True).Count)
         Assert.Contains("Secondary E-mail", ACTGetSecondaryLookupFields().Select(Function(c) c.DisplayName))
     End Sub
 
