@@ -37,6 +37,9 @@ Public Class ARPData
             'string value not found
         Else
             Dim ARPCache As String = R.GetValue("ARPCache", "No ARP Cache key")
+            R.Close()
+            ' Without a cached interface GUID there is no network to list.
+            If ARPCache.IndexOf("{") < 0 Then Exit Sub
             Dim strGUID As String
             ' This takes the 36 characters after the first "{". That is a GUID in hyphenated form
             ' without braces: 8-4-4-4-12 gives 32 hex digits plus 4 hyphens.
@@ -45,7 +48,9 @@ Public Class ARPData
             ' The braces are added back so the string matches the interface subkey name.
             Key = "SYSTEM\CurrentControlSet\Services\Tcpip\Parameters\Interfaces\{" & ID.ToString & "}"
             R = Registry.LocalMachine.OpenSubKey(Key)
+            If R Is Nothing Then Exit Sub
             HostIP = R.GetValue("IPAddress", "No registered IP information")
+            R.Close()
             TheIP = System.Net.IPAddress.Parse(HostIP)
             ' A new list is created so results from an earlier run are not kept.
             HostResults = New ArrayList
@@ -83,12 +88,13 @@ Public Class ARPData
                     Dim abytInfo(osInfo) As Byte
                     'Marshals the buffer to the array
                     System.Runtime.InteropServices.Marshal.Copy(buff, abytInfo, 0, osInfo)
+                    System.Runtime.InteropServices.Marshal.FreeCoTaskMem(buff)
                     'appends the values to the stringbuilder and returns a string value
                     For X As Integer = 0 To osInfo - 1
-                        ' Width 2 pads with a space, not a zero, so 0x0A becomes " a".
-                        st.AppendFormat("{0,2:x}-", abytInfo(X))
+                        ' Two hex digits each, so 0x0A becomes "0a".
+                        st.AppendFormat("{0:x2}-", abytInfo(X))
                     Next
-                    ' This drops the trailing hyphen, so " 0-1a-" becomes " 0-1a".
+                    ' This drops the trailing hyphen, so "00-1a-" becomes "00-1a".
                     If st.Length > 0 Then st.Remove((st.Length - 1), 1)
                     MacAddresses.Add(st.ToString)
                 Next I

@@ -70,7 +70,10 @@ Module Encryption
             Catch ex As Exception
                 Try
 
-                    Contents = StringToByteArray(General.ByteArrayToHexString(hexbytes))
+                    ' Hex text written with ASCIISafe is decoded, and a fresh decryptor is used
+                    ' because the failed one is left part-way through.
+                    Contents = StringToByteArray(General.DecodeHex(ByteArrayToString(hexbytes)))
+                    CTransform = RManaged.CreateDecryptor
                     bytesReturned = CTransform.TransformFinalBlock(Contents, 0, Contents.Length)
                 Catch ex2 As Exception
                 End Try

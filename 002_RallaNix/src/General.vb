@@ -8,7 +8,7 @@ Imports System.Globalization
 Imports System.Text.RegularExpressions
 Partial Public Module General
 
-    Friend Function SaveTextToFile(ByVal strData As String, ByVal FullPath As String, Optional ByVal ErrInfo As String = "") As Boolean
+    Friend Function SaveTextToFile(ByVal strData As String, ByVal FullPath As String, Optional ByRef ErrInfo As String = "") As Boolean
         Dim bAns As Boolean = False
         Try
             Dim objReader As System.IO.StreamWriter
@@ -88,7 +88,7 @@ Partial Public Module General
             Deltas = Deltas.Add(TimeSpan.FromMinutes(GetNumberBefore(tmp, "MIN")))
         ElseIf IsInStr(tmp, "MINUTES") Then
             Deltas = Deltas.Add(TimeSpan.FromMinutes(GetNumberBefore(tmp, "MINUTES")))
-        ElseIf IsInStr(tmp, "M") Then
+        ElseIf IsInStr(tmp, "M") And Not IsInStr(tmp, "MONTH") Then
             Deltas = Deltas.Add(TimeSpan.FromMinutes(GetNumberBefore(tmp, "M")))
         ElseIf IsInStr(tmp, "MINS") Then
             Deltas = Deltas.Add(TimeSpan.FromMinutes(GetNumberBefore(tmp, "MINS")))
@@ -248,7 +248,7 @@ Partial Public Module General
         If Len(Ans) = 10 Then
             Ans = "(" & Mid(Ans, 1, 3) & ") " & Mid(Ans, 4, 3) & "-" & Mid(Ans, 7, 4)
         ElseIf Len(Ans) = 7 Then
-            Ans = Mid(Ans, 1, 3) & "-" & Mid(Ans, 4, 3)
+            Ans = Mid(Ans, 1, 3) & "-" & Mid(Ans, 4, 4)
         ElseIf Len(Ans) = 11 Then
             ' Eleven digits drop the leading digit. "15551234567" gives "(555) 123-4567".
             Ans = "(" & Mid(Ans, 2, 3) & ") " & Mid(Ans, 5, 3) & "-" & Mid(Ans, 8, 4)
@@ -339,9 +339,9 @@ Partial Public Module General
     Friend Function JustTheFilename(ByVal FullPath As String) As String
         If Trim(OnlyBackSlashes(FullPath)) <> "" Then
             FullPath = OnlyBackSlashes(FullPath)
-            ' For "C:\a\b.txt" (length 10), the reversed text has "\" at position 6. Start is 10 -
-            ' 6 + 2 = 6, giving "b.txt".
-            Return Mid(FullPath, Len(FullPath) - InStr(strrev(FullPath), "\", CompareMethod.Text) + 2, Len(FullPath))
+            ' For "C:\a\b.txt" the last "\" is at position 5, so the name starts at 6, giving
+            ' "b.txt". With no "\" the whole text is the name.
+            Return Mid(FullPath, InStrRev(FullPath, "\", , CompareMethod.Text) + 1, Len(FullPath))
         Else
             Return ""
         End If
@@ -389,12 +389,12 @@ Partial Public Module General
         While (bytesRead > 0)
             f.Write(buffer, 0, bytesRead)
             Try
-                ' A read shorter than the buffer ends the copy. The source must fill every
-                ' 4096-byte read until its end.
-                If bytesRead < bufferSize Then Exit While
+                ' The copy runs until a read returns no bytes, so a short read does not end it.
                 bytesRead = Stream.Read(buffer, 0, bufferSize)
             Catch ex As Exception
-
+                ' A failed read closes the file and passes the error on.
+                f.Close()
+                Throw
             End Try
 
         End While
@@ -590,16 +590,19 @@ Partial Public Module General
             Dim colTmp() As String = Split(Key, "\", -1, CompareMethod.Text)
             For buh As Integer = 0 To colTmp.Length - 1
                 If Object1 Is Nothing Then
-                    Root.CreateSubKey(colTmp(buh))
+                    Root.CreateSubKey(colTmp(buh)).Close()
                     Object1 = Root.OpenSubKey(colTmp(buh), True)
                 Else
-                    Object1.CreateSubKey(colTmp(buh))
+                    Object1.CreateSubKey(colTmp(buh)).Close()
+                    Dim objParent As RegistryKey = Object1
                     Object1 = Object1.OpenSubKey(colTmp(buh), True)
+                    objParent.Close()
                 End If
             Next
             ' A byte array is stored as a binary registry value. Any failure, such as no write
             ' access to the hive, leaves the value unwritten and returns normally.
             Object1.SetValue(ValueName, Value)
+            Object1.Close()
         Catch Ex As Exception
             ErrInfo = Ex.Message
         End Try
@@ -612,10 +615,10 @@ Partial Public Module General
         strAns = strAns & "<assemblyIdentity"
         strAns = strAns & "   version=""1.0.0.0"""
         strAns = strAns & "   processorArchitecture=""X86"""
-        strAns = strAns & "   name=""" & Description.Replace("""", """""") & """"
+        strAns = strAns & "   name=""" & System.Security.SecurityElement.Escape(Description) & """"
         strAns = strAns & "   type=""win32"""
         strAns = strAns & "/>"
-        strAns = strAns & "<description>" & Description.Replace("""", """""") & "</description>"
+        strAns = strAns & "<description>" & System.Security.SecurityElement.Escape(Description) & "</description>"
         strAns = strAns & "<dependency>"
         strAns = strAns & "   <dependentAssembly>"
         strAns = strAns & "     <assemblyIdentity"

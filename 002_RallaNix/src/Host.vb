@@ -34,8 +34,9 @@ Structure Host
     End Property
     Public ReadOnly Property HostName() As String
         Get
-            ' This does a DNS lookup on every read.
-            Return Dns.GetHostEntry(TheIP).HostName.ToString()
+            ' The DNS lookup is done on the first read and kept for later ones.
+            If TheHostName Is Nothing Then TheHostName = Dns.GetHostEntry(TheIP).HostName.ToString()
+            Return TheHostName
         End Get
     End Property
     Public ReadOnly Property Alive() As Object

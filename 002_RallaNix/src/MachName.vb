@@ -8,10 +8,11 @@ Public Class MachName
     Public Function ReadName() As String
         Dim strBuffer As String = Space(2000)
         Dim lngICmpNameLen As Integer = Len(strBuffer)
-        ' The length passed is 15, the NetBIOS name limit. The value left after the call decides
-        ' how much of the buffer is returned.
-        lngICmpNameLen = 15
+        ' The length passed is 16: the NetBIOS name limit of 15 and the terminator. The value left
+        ' after the call decides how much of the buffer is returned; a failed call gives "".
+        lngICmpNameLen = 16
         Dim lngICmpResult As Integer = GetComputerName(strBuffer, lngICmpNameLen)
+        If lngICmpResult = 0 Then Return ""
         Return strBuffer.Substring(0, lngICmpNameLen)
     End Function
     Public Sub New()

@@ -29,8 +29,10 @@ Public Class StuCfg
             Exit Function
         End If
 
+        ' Any other command makes sure the logs folder that COPY copies into is there.
+        strDirectory = General.UNCPath(General.TempLocation & "logs")
         'don’t want this to become a recursive call
-        lngCnt = Dir(strDirectory, vbDirectory)
+        lngCnt = Len(Dir(strDirectory, vbDirectory))
 
         'sanity check for the if statements
         Dim intcount As Integer

@@ -54,8 +54,8 @@ Public Class frmNag
             Try
                 If System.IO.File.Exists(strImagePath) Then
                     Dim objImage As Image
-                    ' Image.FromFile keeps the file open until the image is disposed.
-                    objImage = Image.FromFile(strImagePath)
+                    ' The file is read into memory, so it is not kept open while the image is shown.
+                    objImage = Image.FromStream(New IO.MemoryStream(IO.File.ReadAllBytes(strImagePath)))
                     Me.PictureBox1.Image = objImage
                 Else
                     Me.PictureBox1.Image = My.Resources.logo
@@ -140,6 +140,7 @@ Public Class frmNag
                 g = Me.rtbMessage.CreateGraphics()
                 s = g.MeasureString("A", objFont)
                 intLastCharHeight = CInt(s.Height)
+                g.Dispose()
             Catch ex As Exception
             End Try
 
@@ -287,11 +288,11 @@ Public Class frmNag
             Dim r As Object = ctrl.ClientRectangle
             Dim extent As SizeF
 
-            ' The clone is disposed here instead of the control's own Font. The scaled font is
-            ' disposed with it.
-            Using f As Font = CType(CType(ctrl, Control).Font.Clone(), Font), af As Font = FlexFont(e.Graphics, 5, 50, r.Size, text, f, extent)
+            ' The clone is disposed here instead of the control's own Font. The scaled font and the
+            ' brush are disposed with it.
+            Using f As Font = CType(CType(ctrl, Control).Font.Clone(), Font), af As Font = FlexFont(e.Graphics, 5, 50, r.Size, text, f, extent), b As New SolidBrush(ctrl.ForeColor)
                 Dim p As New PointF((r.Width - extent.Width) / 2, (r.Height - extent.Height) / 2)
-                e.Graphics.DrawString(text, af, New SolidBrush(ctrl.ForeColor), p)
+                e.Graphics.DrawString(text, af, b, p)
             End Using
         End Sub
 

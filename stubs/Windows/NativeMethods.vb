@@ -4,12 +4,14 @@ Imports System.Net.NetworkInformation
 
 Public Module NativeMethods
     ''' <summary>
-    ''' Puts the machine name, cut to nSize characters, at the start of lpBuffer and sets nSize to
-    ''' its length. Returns nonzero on success.
+    ''' Puts the machine's NetBIOS name (at most 15 characters) at the start of lpBuffer and sets
+    ''' nSize to its length; returns nonzero. When nSize leaves no room for the name and its
+    ''' terminator, it returns 0 and sets nSize to the size needed.
     ''' </summary>
     Public Function GetComputerName(ByRef lpBuffer As String, ByRef nSize As Integer) As Integer
         Dim strName As String = Environment.MachineName
-        If strName.Length > nSize Then strName = strName.Substring(0, nSize)
+        If strName.Length > 15 Then strName = strName.Substring(0, 15)
+        If nSize < strName.Length + 1 Then nSize = strName.Length + 1 : Return 0
         lpBuffer = strName & Mid(lpBuffer, strName.Length + 1)
         nSize = strName.Length
         Return 1

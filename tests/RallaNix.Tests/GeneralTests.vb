@@ -23,6 +23,9 @@ Public Class GeneralTests
         Assert.Equal(strBytes, General.DecodeHex(General.EncodeHex(strBytes)))
         Assert.Equal("00FF10", General.ByteArrayToHexString({0, 255, 16}))
         Assert.Equal("", Encryption.Decrypt("not hex", True))
+        Dim strFile As String = IO.Path.GetTempFileName
+        Assert.True(Encryption.WriteEncryptedFile(strFile, {1, 2, 3}, True))
+        Assert.Equal(New Byte() {1, 2, 3}, Encryption.ReadEncryptedFile(strFile))
     End Sub
 
     <Fact>
@@ -34,6 +37,32 @@ Public Class GeneralTests
         Assert.False(General.GBool("") Or General.GBool("false") Or General.GBool("0"))
         Assert.Equal("", General.GStr(Nothing))
         Assert.Equal(IO.Path.Combine("a", "b", "c.dat"), General.SafePath("a\\b/c.dat"))
+        Assert.Equal("report.pdf", General.JustTheFilename("report.pdf"))
+        Assert.Equal("555-1234", General.FixPhone("555 1234"))
+    End Sub
+
+    ''' <summary>
+    ''' Hands out at most 100 bytes a read, as a network stream may, and fails from FailAfter on.
+    ''' </summary>
+    Private Class TrickleStream
+        Inherits IO.MemoryStream
+        Public FailAfter As Integer = Integer.MaxValue
+        Public Sub New(ByVal Data() As Byte)
+            MyBase.New(Data)
+        End Sub
+        Public Overrides Function Read(ByVal buffer() As Byte, ByVal offset As Integer, ByVal count As Integer) As Integer
+            If Position >= FailAfter Then Throw New IO.IOException("The connection was reset.")
+            Return MyBase.Read(buffer, offset, Math.Min(count, 100))
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub SaveStreamToFileCopiesShortReadsAndPassesOnAFailedRead()
+        Dim strPath As String = IO.Path.Combine(IO.Path.GetTempPath, Guid.NewGuid.ToString("N"), "saved.bin")
+        Dim bytData() As Byte = Enumerable.Range(0, 1000).Select(Function(i) CByte(i Mod 256)).ToArray
+        General.SaveStreamToFile(strPath, New TrickleStream(bytData))
+        Assert.Equal(bytData, IO.File.ReadAllBytes(strPath))
+        Assert.Throws(Of IO.IOException)(Sub() General.SaveStreamToFile(strPath, New TrickleStream(bytData) With {.FailAfter = 500}))
     End Sub
 
     <Fact>

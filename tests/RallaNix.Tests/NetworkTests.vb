@@ -7,6 +7,8 @@ Public Class NetworkTests
     Public Sub ARPDataListsTheLiveHostsOfTheSeededNetwork()
         Registry.LocalMachine.DeleteSubKeyTree(AdapterKey, False)
         Assert.Empty(New ARPData(0).ActiveComputers)
+        Registry.LocalMachine.CreateSubKey(AdapterKey).Close()
+        Assert.Empty(New ARPData(0).ActiveComputers)
         Dim ID As Guid = Guid.NewGuid
         Registry.LocalMachine.CreateSubKey(AdapterKey).SetValue("ARPCache", "{" & ID.ToString & "}")
         Registry.LocalMachine.CreateSubKey("SYSTEM\CurrentControlSet\Services\Tcpip\Parameters\Interfaces\{" & ID.ToString & "}").SetValue("IPAddress", "127.0.0.1")

@@ -42,6 +42,14 @@ Public Class StuCfgTests
     End Sub
 
     <Fact>
+    Public Sub AnyOtherCommandMakesTheLogsFolder()
+        Arrange(False)
+        IO.Directory.Delete(strLogs)
+        Assert.Equal(0, New StuCfg().ExecuteCommand("SYNC"))
+        Assert.True(IO.Directory.Exists(strLogs))
+    End Sub
+
+    <Fact>
     Public Sub CopyInSynchronousModeCopiesNothing()
         Dim strDest As String = Arrange(True)
         General.Synchronous = True
