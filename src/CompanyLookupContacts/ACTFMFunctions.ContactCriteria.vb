@@ -444,8 +444,6 @@ Partial Module ACTFMFunctions
             arrRightParens(iRow) = CStr(CurrentRow.Item(5)).Length
         Next
         ' No sort criteria are passed, so contacts come back in the lookup's default order.
-        Dim TheCL As Act.Framework.Contacts.ContactList = ACTGetContacts(arrFieldNames, arrFieldTexts, arrFieldAndOrs, arrCriteria, arrLeftParens, arrRightParens)
-
-        Return TheCL
+        Return ACTGetContacts(arrFieldNames, arrFieldTexts, arrFieldAndOrs, arrCriteria, arrLeftParens, arrRightParens)
     End Function
 End Module

@@ -9,7 +9,6 @@ Partial Module ACTFMFunctions
         Dim MyField As ACTField
         Dim ObjectType As String
         Dim StartDate As Date
-        Dim FM4IDField As String
         Dim foundField As Boolean
         Dim val As Object
         Try
@@ -27,8 +26,6 @@ Partial Module ACTFMFunctions
             If ObjectType = "CUSTOMSUBENTITY" Then
                 ObjectType = ACTObject.EntityName
             End If
-
-            FM4IDField = ""
 
             ThisStep = "Creating the ACTField"
             MyField = New ACTField(FieldName, ACTObject)

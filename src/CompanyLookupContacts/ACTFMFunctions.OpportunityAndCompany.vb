@@ -15,11 +15,11 @@ Partial Module ACTFMFunctions
                 Optional ByVal RecordManager As String = "") As Act.Framework.Opportunities.Opportunity
 
         Dim tmpOpp As Act.Framework.Opportunities.Opportunity = Nothing
-        Dim P() As Act.Framework.Opportunities.Process = ACTFM.StageManager.ActiveProcesses
-        Dim P1 As Act.Framework.Opportunities.Product
+        Dim Processes() As Act.Framework.Opportunities.Process = ACTFM.StageManager.ActiveProcesses
+        Dim TheProduct As Act.Framework.Opportunities.Product
         ' These indexes are read outside any Try, so a Process or Stage outside the active
         ' process or stage lists throws to the caller before any opportunity is created.
-        Dim S As Act.Framework.Opportunities.Stage = P(Process).Stages(Stage)
+        Dim TheStage As Act.Framework.Opportunities.Stage = Processes(Process).Stages(Stage)
 
         ' Each step has its own Try so one failed step does not stop the rest. If creation
         ' fails, tmpOpp stays Nothing, every later step throws and is swallowed, and Nothing
@@ -45,7 +45,7 @@ Partial Module ACTFMFunctions
         Catch ex As Exception
         End Try
         Try
-            tmpOpp.Stage = S
+            tmpOpp.Stage = TheStage
         Catch ex As Exception
         End Try
         Try
@@ -66,10 +66,10 @@ Partial Module ACTFMFunctions
             If Products IsNot Nothing Then
 
                 For ICnt As Integer = 0 To Products.Length - 1
-                    P1 = Products(ICnt)
+                    TheProduct = Products(ICnt)
                     ' Quantities are paired with products by index, so ProductQuantity needs
                     ' at least as many entries as Products.
-                    tmpOpp.AddProduct(P1, ProductQuantity(ICnt))
+                    tmpOpp.AddProduct(TheProduct, ProductQuantity(ICnt))
                 Next
 
             End If
@@ -79,21 +79,21 @@ Partial Module ACTFMFunctions
             ' swallowed.
             Try
                 Dim Prods As New List(Of Object)
-                Dim OPM As Object = ACTFM.CustomEntities.GetSubEntityManager(Of Act.Framework.Opportunities.OpportunityProduct)("OpportunityProduct")
+                Dim ProductManager As Object = ACTFM.CustomEntities.GetSubEntityManager(Of Act.Framework.Opportunities.OpportunityProduct)("OpportunityProduct")
 
-                Dim NProd As Object
+                Dim NewProduct As Object
                 For ICnt As Integer = 0 To Products.Length - 1
 
 
-                    NProd = OPM.CreateCustomEntity
+                    NewProduct = ProductManager.CreateCustomEntity
 
-                    NProd.Name = Products(ICnt).Name
-                    NProd.Price = Products(ICnt).Price
-                    NProd.Quantity = ProductQuantity(ICnt)
-                    NProd.ItemNumber = Products(ICnt).ItemNumber
-                    NProd.Cost = Products(ICnt).Cost
+                    NewProduct.Name = Products(ICnt).Name
+                    NewProduct.Price = Products(ICnt).Price
+                    NewProduct.Quantity = ProductQuantity(ICnt)
+                    NewProduct.ItemNumber = Products(ICnt).ItemNumber
+                    NewProduct.Cost = Products(ICnt).Cost
 
-                    Prods.Add(NProd)
+                    Prods.Add(NewProduct)
 
                 Next
                 tmpOpp.UpdateProducts(Prods.ToArray, Nothing)
@@ -102,13 +102,13 @@ Partial Module ACTFMFunctions
             End Try
         End Try
         Try
-            Dim muse As Act.Framework.Users.User
+            Dim Manager As Act.Framework.Users.User
 
             ' If the user lookup or SetManager throws, the manager is left unset and the rest
             ' still runs.
-            muse = ACTFM.Users.GetUser(RecordManager)
+            Manager = ACTFM.Users.GetUser(RecordManager)
             Try
-                tmpOpp.SetManager(muse, ACTFM.Features)
+                tmpOpp.SetManager(Manager, ACTFM.Features)
             Catch ex2 As Exception
             End Try
         Catch ex As Exception
