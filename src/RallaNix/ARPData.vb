@@ -64,7 +64,7 @@ Public Class ARPData
     ''' </summary>
     Public Sub GetMacAddresses()
         MacAddresses = New ArrayList
-        Dim I As New Integer
+        Dim I As Integer
         If RallaNix.General.HostResults Is Nothing Then
         Else
             If RallaNix.General.HostResults.Count = 0 Then
@@ -74,23 +74,23 @@ Public Class ARPData
                     Dim ip As System.Net.IPAddress = System.Net.IPAddress.Parse(CType(RallaNix.General.HostResults(I), Host).IP)
                     ' Only the first four address bytes are read, so this suits IPv4. They are
                     ' kept in the same byte order as the address.
-                    Dim ii As Int32 = System.BitConverter.ToInt32(ip.GetAddressBytes, 0)
-                    Dim osInfo As System.Int32 = 0
-                    Dim mi As New NetworkInfo
+                    Dim intAddress As Int32 = System.BitConverter.ToInt32(ip.GetAddressBytes, 0)
+                    Dim intLength As System.Int32 = 0
+                    Dim objNetworkInfo As New NetworkInfo
                     Dim st As New System.Text.StringBuilder
-                    'Gets the length of the buffer by passing a 0 as ii
-                    mi.GetMacAddress(ii, osInfo, IntPtr.Zero, MacAddresses.Count)
+                    'Gets the length of the buffer by passing a 0 as intAddress
+                    objNetworkInfo.GetMacAddress(intAddress, intLength, IntPtr.Zero, MacAddresses.Count)
                     'Creates the buffer
-                    Dim buff As IntPtr = System.Runtime.InteropServices.Marshal.AllocCoTaskMem(osInfo)
+                    Dim buff As IntPtr = System.Runtime.InteropServices.Marshal.AllocCoTaskMem(intLength)
                     'Gets the mac address
-                    mi.GetMacAddress(ii, osInfo, buff, MacAddresses.Count)
+                    objNetworkInfo.GetMacAddress(intAddress, intLength, buff, MacAddresses.Count)
                     'allocates an array of the proper length
-                    Dim abytInfo(osInfo) As Byte
+                    Dim abytInfo(intLength) As Byte
                     'Marshals the buffer to the array
-                    System.Runtime.InteropServices.Marshal.Copy(buff, abytInfo, 0, osInfo)
+                    System.Runtime.InteropServices.Marshal.Copy(buff, abytInfo, 0, intLength)
                     System.Runtime.InteropServices.Marshal.FreeCoTaskMem(buff)
                     'appends the values to the stringbuilder and returns a string value
-                    For X As Integer = 0 To osInfo - 1
+                    For X As Integer = 0 To intLength - 1
                         ' Two hex digits each, so 0x0A becomes "0a".
                         st.AppendFormat("{0:x2}-", abytInfo(X))
                     Next

@@ -124,10 +124,10 @@ Partial Public Module General
         ElseIf IsInStr(tmp, "MONTHS") Then
             Deltas = Deltas.Add(TimeSpan.FromDays(GetNumberBefore(tmp, "MONTHS") * 30))
         End If
-        Dim Foo As DateTime = Now
+        Dim RightNow As DateTime = Now
         ' One year is the span from a year ago to now, so it is 365 or 366 days depending on leap
         ' days. "1.5 YEAR" multiplies that tick count by 1.5.
-        Unit = TimeSpan.FromTicks(Foo.Ticks - Now.AddYears(-1).Ticks)
+        Unit = TimeSpan.FromTicks(RightNow.Ticks - Now.AddYears(-1).Ticks)
         If IsInStr(tmp, "YEAR") Then
             Deltas = Deltas.Add(TimeSpan.FromTicks(GetNumberBefore(tmp, "YEAR") * Unit.Ticks))
         ElseIf IsInStr(tmp, "YEARS") Then
@@ -318,11 +318,11 @@ Partial Public Module General
     ''' </summary>
     Private Function FixAptNumbers(ByVal Input As String) As String
         Try
-            For Blah As Integer = 65 To 91
-                For buh As Integer = 0 To 9
-                    Dim LL As String = Chr(Blah) & LCase(Chr(Blah)) & CStr(buh)
-                    Dim UU As String = Chr(Blah) & Chr(Blah) & CStr(buh)
-                    Input = Replace(Input, LL, UU)
+            For Letter As Integer = 65 To 91
+                For Digit As Integer = 0 To 9
+                    Dim TitleCased As String = Chr(Letter) & LCase(Chr(Letter)) & CStr(Digit)
+                    Dim Doubled As String = Chr(Letter) & Chr(Letter) & CStr(Digit)
+                    Input = Replace(Input, TitleCased, Doubled)
                 Next
             Next
             Return Input
@@ -445,7 +445,7 @@ Partial Public Module General
 
     Friend Function ReadRegStr(ByVal Hive As RegistryHive, ByVal Key As String, ByVal ValueName As String) As String
         Dim Root As RegistryKey = Nothing
-        Dim Object1 As RegistryKey = Nothing
+        Dim SubKey As RegistryKey = Nothing
         Dim ErrInfo As String
         Dim strRes As String = ""
         ErrInfo = ""
@@ -469,9 +469,9 @@ Partial Public Module General
         Try
             ' An unmatched hive leaves Root as Nothing. The resulting exception is caught and ""
             ' is returned, as it is for a missing key or value.
-            Object1 = Root.OpenSubKey(Key, False)
-            If Object1 IsNot Nothing Then
-                strRes = CType(Object1.GetValue(ValueName), String)
+            SubKey = Root.OpenSubKey(Key, False)
+            If SubKey IsNot Nothing Then
+                strRes = CType(SubKey.GetValue(ValueName), String)
             End If
             If strRes Is Nothing Then
                 strRes = ""
@@ -484,7 +484,7 @@ Partial Public Module General
 
     Friend Function ReadRegDWORD(ByVal Hive As RegistryHive, ByVal Key As String, ByVal ValueName As String) As Integer
         Dim Root As RegistryKey = Nothing
-        Dim Object1 As RegistryKey = Nothing
+        Dim SubKey As RegistryKey = Nothing
         Dim ErrInfo As String
         Dim intRes As Integer = 0
         ErrInfo = ""
@@ -506,10 +506,10 @@ Partial Public Module General
                 Root = Registry.Users
         End Select
         Try
-            Object1 = Root.OpenSubKey(Key)
-            If Object1 IsNot Nothing Then
+            SubKey = Root.OpenSubKey(Key)
+            If SubKey IsNot Nothing Then
                 ' A missing key, a missing value or a failure all give 0.
-                intRes = CInt(Object1.GetValue(ValueName))
+                intRes = CInt(SubKey.GetValue(ValueName))
             End If
             If intRes = Nothing Then
                 intRes = 0
@@ -522,9 +522,8 @@ Partial Public Module General
 
     Friend Function ReadRegBinary(ByVal Hive As RegistryHive, ByVal Key As String, ByVal ValueName As String) As Byte()
         Dim Root As RegistryKey = Nothing
-        Dim Object1 As RegistryKey = Nothing
+        Dim SubKey As RegistryKey = Nothing
         Dim ErrInfo As String
-        Dim blah As Object
         Dim bRes() As Byte = Nothing
         ErrInfo = ""
 
@@ -545,11 +544,10 @@ Partial Public Module General
                 Root = Registry.Users
         End Select
         Try
-            Object1 = Root.OpenSubKey(Key)
+            SubKey = Root.OpenSubKey(Key)
 
-            If Object1 IsNot Nothing Then
-                blah = Object1.GetValue(ValueName)
-                bRes = CType(blah, Byte())
+            If SubKey IsNot Nothing Then
+                bRes = CType(SubKey.GetValue(ValueName), Byte())
             End If
             If bRes Is Nothing Then
                 bRes = {}
@@ -562,7 +560,7 @@ Partial Public Module General
 
     Friend Sub WriteRegBinary(ByVal Hive As RegistryHive, ByVal Key As String, ByVal ValueName As String, ByVal Value() As Byte)
         Dim Root As RegistryKey = Nothing
-        Dim Object1 As RegistryKey = Nothing
+        Dim SubKey As RegistryKey = Nothing
         Dim ErrInfo As String
         Dim bRes() As Byte = Nothing
         ErrInfo = ""
@@ -588,21 +586,21 @@ Partial Public Module General
             ' Each path segment is created and then opened writable in turn, so missing
             ' intermediate keys are made along the way.
             Dim colTmp() As String = Split(Key, "\", -1, CompareMethod.Text)
-            For buh As Integer = 0 To colTmp.Length - 1
-                If Object1 Is Nothing Then
-                    Root.CreateSubKey(colTmp(buh)).Close()
-                    Object1 = Root.OpenSubKey(colTmp(buh), True)
+            For Index As Integer = 0 To colTmp.Length - 1
+                If SubKey Is Nothing Then
+                    Root.CreateSubKey(colTmp(Index)).Close()
+                    SubKey = Root.OpenSubKey(colTmp(Index), True)
                 Else
-                    Object1.CreateSubKey(colTmp(buh)).Close()
-                    Dim objParent As RegistryKey = Object1
-                    Object1 = Object1.OpenSubKey(colTmp(buh), True)
+                    SubKey.CreateSubKey(colTmp(Index)).Close()
+                    Dim objParent As RegistryKey = SubKey
+                    SubKey = SubKey.OpenSubKey(colTmp(Index), True)
                     objParent.Close()
                 End If
             Next
             ' A byte array is stored as a binary registry value. Any failure, such as no write
             ' access to the hive, leaves the value unwritten and returns normally.
-            Object1.SetValue(ValueName, Value)
-            Object1.Close()
+            SubKey.SetValue(ValueName, Value)
+            SubKey.Close()
         Catch Ex As Exception
             ErrInfo = Ex.Message
         End Try
@@ -643,28 +641,24 @@ Partial Public Module General
         End If
     End Sub
 
-    Private Const MOUSEEVENTF_RIGHTUP As Long = &H10
+    Private Const INTERNET_RAS_INSTALLED As Long = &H10
 
     Friend Function IsOnline() As Boolean
         Dim b As Boolean
-        Dim x As Long
-        Dim z As Integer
-        Dim Flags As Long
+        Dim Flags As Integer
 
-        z = CInt(x)
-        b = InternetGetConnectedState(z, 0)
-        Flags = z
+        b = InternetGetConnectedState(Flags, 0)
 
         ' A connected result alone is not enough. One of the tested bits in the returned flags
         ' must also be set.
         If b = True Then
-            If (Flags And 2) <> 0 Then
+            If (Flags And INTERNET_CONNECTION_LAN) <> 0 Then
                 Return True
-            ElseIf (Flags And 1) <> 0 Then
+            ElseIf (Flags And INTERNET_CONNECTION_MODEM) <> 0 Then
                 Return True
             ElseIf (Flags And 4) <> 0 Then
                 Return True
-            ElseIf (Flags And MOUSEEVENTF_RIGHTUP) <> 0 Then
+            ElseIf (Flags And INTERNET_RAS_INSTALLED) <> 0 Then
                 Return True
             End If
         Else
@@ -752,15 +746,15 @@ Partial Public Module General
     Friend Function WriteRegStr(ByVal Hive As RegistryHive, ByVal Key As String, ByVal ValueName As String, ByVal Value As String, Optional ByVal CreateKey As Boolean = True) As Boolean
         Try
             Dim Root As RegistryKey = RegistryKey.OpenBaseKey(Hive, RegistryView.Default)
-            Dim Object1 As RegistryKey
+            Dim SubKey As RegistryKey
             If CreateKey Then
-                Object1 = Root.CreateSubKey(Key)
+                SubKey = Root.CreateSubKey(Key)
             Else
-                Object1 = Root.OpenSubKey(Key, True)
+                SubKey = Root.OpenSubKey(Key, True)
             End If
-            If Object1 Is Nothing Then Return False
-            Object1.SetValue(ValueName, Value, RegistryValueKind.String)
-            Object1.Close()
+            If SubKey Is Nothing Then Return False
+            SubKey.SetValue(ValueName, Value, RegistryValueKind.String)
+            SubKey.Close()
             Return True
         Catch Ex As Exception
             Return False

@@ -7,13 +7,13 @@ Public Class MachName
     ' READ MORE ABOUT GetComputerName in MSDN library
     Public Function ReadName() As String
         Dim strBuffer As String = Space(2000)
-        Dim lngICmpNameLen As Integer = Len(strBuffer)
+        Dim lngNameLen As Integer = Len(strBuffer)
         ' The length passed is 16: the NetBIOS name limit of 15 and the terminator. The value left
         ' after the call decides how much of the buffer is returned; a failed call gives "".
-        lngICmpNameLen = 16
-        Dim lngICmpResult As Integer = GetComputerName(strBuffer, lngICmpNameLen)
-        If lngICmpResult = 0 Then Return ""
-        Return strBuffer.Substring(0, lngICmpNameLen)
+        lngNameLen = 16
+        Dim lngResult As Integer = GetComputerName(strBuffer, lngNameLen)
+        If lngResult = 0 Then Return ""
+        Return strBuffer.Substring(0, lngNameLen)
     End Function
     Public Sub New()
         ReadName()
